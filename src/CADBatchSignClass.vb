@@ -232,6 +232,53 @@ Err_Hand:
         AppErrMsg = System.Reflection.MethodBase.GetCurrentMethod.Name & ":" & Err.Number.ToString & Err.Description
     End Function
 
+    ''' <summary>
+    ''' 查找模型空间中的图框，记录每个图框的类型、插入点和比例
+    ''' </summary>
+    ''' <returns>找到图框返回True</returns>
+    Private Function GetTuKuangType() As Boolean
+        On Error GoTo Err_Renamed
+        Dim tkName() As String = {"zwgcsjtb", "ywgcsjtb", "zwjgttb"}
+        Dim tkNumber() As String = {"100", "101", "102", "103", "104", "105", "106", "107", "108", "109"}
+        Dim tr As Transaction = db.TransactionManager.StartTransaction()
+        Dim acBlkTbl As BlockTable = tr.GetObject(db.BlockTableId, OpenMode.ForRead)
+        Dim acBlkTblRec As BlockTableRecord = tr.GetObject(acBlkTbl(BlockTableRecord.ModelSpace), OpenMode.ForRead)
+        For Each entId As ObjectId In acBlkTblRec
+            Dim ent As Entity = tr.GetObject(entId, OpenMode.ForRead)
+            If ent.GetRXClass.Name.ToString = "AcDbBlockReference" Then
+                Dim blkRef As BlockReference = ent
+                Dim BlockName As String = LCase(blkRef.Name)
+                Dim TFCode As String = ""
+                Dim tkType As Integer = -1
+                Dim t As Integer = BlockIntkList(BlockName, tkName)
+                If t >= 0 Then      '从图框关键字开始取名称
+                    tkType = GetTuKuangNumber(BlockName.Substring(BlockName.IndexOf("_" & tkName(t) & "_")), TFCode)
+                Else
+                    t = BlockIntkList(BlockName, tkNumber)
+                    If t >= 0 Then tkType = Integer.Parse(tkNumber(t))
+                End If
+                If tkType > 0 Then
+                    Dim n As Integer = TuKuangType.Length
+                    ReDim Preserve TuKuangType(n)
+                    ReDim Preserve BasePoint(n)
+                    ReDim Preserve BiLiX(n)
+                    ReDim Preserve BiLiY(n)
+                    TuKuangType(n) = tkType
+                    BasePoint(n) = blkRef.Position
+                    BiLiX(n) = blkRef.ScaleFactors.X
+                    BiLiY(n) = blkRef.ScaleFactors.Y
+                End If
+            End If
+        Next
+        GetTuKuangType = TuKuangType.Length > 0
+        GoTo Err_Hand
+Err_Renamed:
+        GetTuKuangType = False
+        AppErrMsg = System.Reflection.MethodBase.GetCurrentMethod.Name & ":" & Err.Number.ToString & Err.Description
+Err_Hand:
+        If tr IsNot Nothing Then tr.Dispose()
+    End Function
+
     Private Sub UpdateMD5Value()
         Dim ImgHandle() As String
         Dim SignImg As Autodesk.AutoCAD.DatabaseServices.RasterImage

@@ -1,0 +1,3 @@
+Public Class FormProgress
+
+End Class
