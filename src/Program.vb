@@ -5,7 +5,8 @@ Module Program
     ''' CADAutoSign /writecard picture PIN, or CADAutoSign /readcard picture PIN.
     ''' </summary>
     Function Main(ByVal args() As String) As Integer
-        If args.Length = 3 AndAlso (args(0) = "/writecard" Or args(0) = "/readcard") Then
+        Dim card As Boolean = args.Length > 0 AndAlso (args(0) = "/writecard" Or args(0) = "/readcard")
+        If card And args.Length = 3 Then
             Dim ok As Boolean
             If args(0) = "/writecard" Then
                 ok = RWHexFileInCard.InitCard() AndAlso RWHexFileInCard.WriteBinFileInCard(args(1), args(2))
@@ -15,7 +16,7 @@ Module Program
             Console.WriteLine(ok)
             Return If(ok, 0, 1)
         End If
-        If args.Length < 2 Then
+        If args.Length < 2 Or card Then
             Console.WriteLine("CADAutoSign <drawing> <SignInput> [/user:U] [/password:P] [/check:N] [/delete:N] [/time:T] [/card] | /writecard <picture> <PIN> | /readcard <picture> <PIN>")
             Return 1
         End If

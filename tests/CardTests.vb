@@ -16,13 +16,8 @@ Public Class CardTests
 
     ' Runs the start and gives its exit code and what it printed, as "0 True".
     Private Function Card(command As String, picture As String, pin As String) As String
-        Dim out As New System.IO.StringWriter(), old = Console.Out
-        Console.SetOut(out)
-        Try
-            Return Program.Main(New String() {command, picture, pin}) & " " & out.ToString().Trim()
-        Finally
-            Console.SetOut(old)
-        End Try
+        Dim output As String = Nothing
+        Return Drawings.Start(output, command, picture, pin) & " " & output.Trim()
     End Function
 
     Private Function Picture(name As String, size As Integer) As String

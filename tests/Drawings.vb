@@ -1,4 +1,4 @@
-' Helpers of the signing tests: hand-written DXF drawings with title blocks and a LINE, a seal
+' Helpers of the tests through the start: hand-written DXF drawings with title blocks and a LINE, a seal
 ' picture, the start run in the test's process, and what the saved drawing holds.
 Friend Module Drawings
 

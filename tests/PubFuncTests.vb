@@ -1,4 +1,4 @@
-' Tests of PubFunc (J6, J8): the signer's certificate from Mono's stores (certificates made at run time with openssl,
+' Tests of PubFunc (J6, J8): the signer's certificate from Mono's stores, and from the start with /card (certificates made at run time with openssl,
 ' keys imported with certmgr), UserCode/UserDeCode and MD5Str. Each test puts back the certificates and registry values it changed.
 Public Class PubFuncTests
     Implements IDisposable
@@ -88,11 +88,14 @@ Public Class PubFuncTests
     End Sub
 
     <Xunit.Fact>
-    Public Sub GetSignCert_FromCardTakesTheSmartCardStore()
+    Public Sub Sign_StoresTheUsersCertificateFromTheSmartCardWithCard()
         Dim Cert As String = AddCert("SmartCard", "UnitA", Name)
         AddToStore("Root", "ca.crt")
-        Xunit.Assert.Equal(Cert, PubFunc.GetSignCert(Name, FromUserStore:=False, ReadFromRegGroup:=True))
-        Xunit.Assert.Equal("", PubFunc.GetSignCert(Name, FromUserStore:=True, ReadFromRegGroup:=True))
+        Dim Drawing As String = Drawings.NewDrawing(Work, {"tk_zwgcsjtb_a1", 100, 50, 2}), Seal As String = IO.Path.Combine(Work, "seal.gif"), Output As String = ""
+        IO.File.WriteAllBytes(Seal, Drawings.Gif)
+        Xunit.Assert.Equal(0, Drawings.Start(Output, Drawing, "1,0,1," & Seal & ",2026.12.15,0", "/user:" & Name, "/card"))
+        Xunit.Assert.Equal(0, Drawings.Start(Output, Drawing, "2,0,1," & Seal & ",2026.12.15,0", "/user:" & Name))
+        Xunit.Assert.Equal({Cert, ""}, {Drawings.SignAt(Drawing, 1)(9), Drawings.SignAt(Drawing, 2)(9)})
     End Sub
 
     <Xunit.Fact>

@@ -17,7 +17,7 @@ Public Class SignTests
     End Sub
 
     Private Function Sign(ByVal drawing As String, ByVal row As Integer, ParamArray options() As String) As Integer
-        Return Drawings.Start(Output, {drawing, row & ",0,1," & Seal & ",2026.12.15,0"}.Concat(options).ToArray())
+        Return Drawings.Start(Output, {drawing, row & ",0,1," & Seal & ",2026.12.15,0", "/user:tester"}.Concat(options).ToArray())
     End Function
 
     <Xunit.Fact>
@@ -63,7 +63,7 @@ Public Class SignTests
         Dim drawing = Drawings.NewDrawing(Dir, {"tk_zwgcsjtb_a1", 100, 50, 2})
         Sign(drawing, 1)
         Sign(drawing, 2)
-        Xunit.Assert.Equal(0, Drawings.Start(Output, drawing, "100,100,100,100,100,100"))
+        Xunit.Assert.Equal(0, Drawings.Start(Output, drawing, "100,100,100,100,100,100", "/user:tester"))
         Xunit.Assert.Contains("成功删除全部签名！", Output)
         Xunit.Assert.DoesNotContain(Drawings.Objects(drawing), Function(o) o.Key = "IMAGE" Or o.Key = "TEXT")
     End Sub
@@ -95,7 +95,7 @@ Public Class SignTests
     Public Sub BadInputIsReported()
         Xunit.Assert.Equal(10, Sign(IO.Path.Combine(Dir, "none.dxf"), 1))
         Dim drawing = Drawings.NewDrawing(Dir, {"tk_zwjgttb_a1", 0, 0, 1})
-        Xunit.Assert.Equal(3, Drawings.Start(Output, drawing, "1,0,1," & Seal & ",2026.12.15"))
+        Xunit.Assert.Equal(3, Drawings.Start(Output, drawing, "1,0,1," & Seal & ",2026.12.15", "/user:tester"))
         Xunit.Assert.Equal(0, Sign(drawing, 1))
         Xunit.Assert.StartsWith("00" & Environment.NewLine & "签名位置不正确", Output)
         IO.File.WriteAllText(Seal, "not a picture")

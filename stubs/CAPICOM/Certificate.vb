@@ -18,11 +18,35 @@ Public Class Certificate
         End Get
     End Property
 
+    ' Mono's X509Certificate2 drops a stored key whose private exponent or CRT values are shorter than full length
+    ' (about one RSA key in 25); the key is still in Mono's key store, in the container that Mono names, as certmgr
+    ' -importKey does, by the hex hash of the certificate's to-be-signed part under its signature's hash algorithm.
     Public ReadOnly Property HasPrivateKey As Boolean
         Get
-            Return X509.HasPrivateKey
+            If X509.HasPrivateKey Then Return True
+            Dim Raw As Byte() = X509.RawData, Length As Integer
+            Dim Start As Integer = DerHeader(Raw, 0, Length)
+            Dim Header As Integer = DerHeader(Raw, Start, Length)
+            Dim Hash As Byte() = HashAlgorithm.Create(X509.SignatureAlgorithm.FriendlyName.Replace("RSA", "")).ComputeHash(Raw, Start, Header + Length)
+            Try
+                Using Key As New RSACryptoServiceProvider(New CspParameters With {.KeyContainerName = BitConverter.ToString(Hash).Replace("-", ""), .Flags = CspProviderFlags.UseExistingKey})
+                    Return Not Key.PublicOnly
+                End Using
+            Catch ex As CryptographicException
+                Return False
+            End Try
         End Get
     End Property
+
+    ' The size of the DER header at Start; Length gets the size of its content.
+    Private Shared Function DerHeader(ByVal Raw As Byte(), ByVal Start As Integer, ByRef Length As Integer) As Integer
+        Dim Bytes As Integer = If(Raw(Start + 1) < &H80, 0, Raw(Start + 1) And &H7F)
+        Length = If(Bytes = 0, Raw(Start + 1), 0)
+        For I As Integer = 1 To Bytes
+            Length = Length * 256 + Raw(Start + 1 + I)
+        Next
+        Return 2 + Bytes
+    End Function
 
     Public ReadOnly Property KeyUsage As KeyUsage
         Get
