@@ -39,7 +39,7 @@ Public Class SignTests
 
     <Xunit.Fact>
     Public Sub SignSignsEveryTitleBlock()
-        Dim drawing = Drawings.NewDrawing(Dir, {"tk_zwgcsjtb_a1", 100, 50, 2}, {"x_105_y", 500, 0, 1})
+        Dim drawing = Drawings.NewDrawing(Dir, {"TK_ZWGCSJTB_A1", 100, 50, 2}, {"x_105_y", 500, 0, 1})
         Xunit.Assert.Equal(0, Sign(drawing, 3))
         Xunit.Assert.Contains("图块1：签名成功/图块2：签名成功", Output)
         Xunit.Assert.Equal(2, Drawings.Signs(drawing).Count)
@@ -101,7 +101,7 @@ Public Class SignTests
         IO.File.WriteAllText(Seal, "not a picture")
         Xunit.Assert.Equal(0, Sign(drawing, 0))
         Xunit.Assert.Contains("签名图片尺寸不正确", Output)
-        Xunit.Assert.Equal(7, Sign(Drawings.NewDrawing(Dir), 1))
+        Xunit.Assert.Equal(7, Sign(Drawings.NewDrawing(Dir, {"tk_zwgcsjtb_b9", 0, 0, 1}, {"x_110_y", 0, 0, 1}), 1))
     End Sub
 
 End Class

@@ -27,7 +27,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Enum
 
     Public MustInherit Class HostApplicationServices
-        Friend Shared Current As HostApplicationServices
         Public Shared Property WorkingDatabase As Database
 
         Public MustOverride Function FindFile(ByVal fileName As String, ByVal database As Database, ByVal hint As FindFileHint) As String

@@ -1,16 +1,14 @@
 ' Stand-in for the CAD system's runtime (namespace Autodesk.AutoCAD.Runtime): there is no host
-' program to start and no module to load, so these calls only keep the host they are given.
+' program to start or stop and no module to load.
 Imports Autodesk.AutoCAD.DatabaseServices
 
 Namespace Autodesk.AutoCAD.Runtime
 
     Public NotInheritable Class RuntimeSystem
         Public Shared Sub Initialize(ByVal host As HostApplicationServices, ByVal lcid As Integer)
-            HostApplicationServices.Current = host
         End Sub
 
         Public Shared Sub Terminate()
-            HostApplicationServices.Current = Nothing
         End Sub
     End Class
 
