@@ -1209,8 +1209,8 @@ Err_Hand:
         pic = New System.Windows.Forms.PictureBox
         pic.SizeMode = PictureBoxSizeMode.AutoSize
         pic.Load(imgFileName)
-        imgWidth = pic.Width
-        imgHeight = pic.Height
+        imgWidth = pic.Image.Width
+        imgHeight = pic.Image.Height
         pic.Dispose()
         Return True
 ErrHand:

@@ -3,7 +3,7 @@
 Friend Module Drawings
 
     ''' <summary>A 2 by 1 pixel GIF.</summary>
-    Friend ReadOnly Gif As Byte() = Convert.FromBase64String("R0lGODlhAgABAIAAAP8AAAAAACwAAAAAAgABAAACAoRRADs=")
+    Friend ReadOnly Gif As Byte() = Convert.FromBase64String("R0lGODlhAwABAIAAAP8AAAAAACwAAAAAAwABAAACAoQLADs=")
 
     ''' <summary>A drawing with only an ENTITIES section: each block is {name, x, y, scale}, then a LINE from (0,0) to (10,10).</summary>
     Friend Function NewDrawing(ByVal dir As String, ParamArray blocks()() As Object) As String
