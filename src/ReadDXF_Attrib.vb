@@ -66,8 +66,7 @@ Module ReadDXF_ATTRIB
 
     ''' <summary>
     ''' Copies one attribute unless the signature-layer rules below drop or blank it. Returns the
-    ''' pair that ended the entity. Returns "" on a runtime error or when a date attribute is
-    ''' dropped.
+    ''' pair that ended the entity, also when a date attribute is dropped, or "" on a runtime error.
     ''' </summary>
     Public Function WriteATTRIB(ByVal sHandle As StreamReader, ByVal dHandle As StreamWriter)
         Dim temp() As String
@@ -156,10 +155,10 @@ Module ReadDXF_ATTRIB
         Loop
 
         ' On the signature layer (签署), a tag that begins with DATE after trimming and upper-casing
-        ' is dropped. Nothing is written, and the caller gets "" instead of the ending pair.
+        ' is dropped. Nothing is written, and the caller still gets the ending pair.
         ' "Date_Sign" and " date" match; "UPDATE" does not.
         If Left(UCase(Trim(A_ATTRIB.P2)), 4) = "DATE" And UCase(Trim(A_Public.P8)) = "签署" Then  '删除日期
-            Exit Function
+            Return temp
         End If
 
         ' The tag must equal REVISION exactly after trimming and upper-casing, so "REVISIONS" is

@@ -8,17 +8,19 @@ Module ReadDXF_IMAGE
 	
 	''' <summary>
 	''' Holds one string per group code, with each coordinate code in its own field. A repeated code
-	''' keeps only its last value.
+	''' keeps only its last value, but for the clip boundary's vertices (14, 24), which keep them all.
 	''' </summary>
 	Private Structure T_IMAGE
 		Dim P10 As String '// Definition point insertion point
 		Dim P11 As String '// イメージに適用される表示プロパティの集合
 		Dim P12 As String '// イメージの高さおよび幅（ベクトルとして）のサイズを定義します。これは、イメージの他のコーナーを決めるために使用されるベクトル(U,V)の場合があります。
 		Dim P13 As String '// 高さおよび幅を表す(U, V)ベクトルは、イメージのサイズが変更される場合、各フレームにおいてユニット数およびピクセル数にクランプされます。サイズ変更オプションに比例している場合、最小の１つよりも大きい（ユニット関係なし）になるように制限されます。これは、サイズ変更プロパティのうち１つにより設定されます。
+		Dim P14 As String '// Clip boundary vertices, all of them
 		Dim P20 As String '// Convert IMAGE to meesches
 		Dim P21 As String '// この定数は以下の値に設定されます（0<> input:0)
 		Dim P22 As String
 		Dim P23 As String
+		Dim P24 As String
 		Dim P30 As String '// This constant is set to the following values: （1<> input:0)
 		Dim P31 As String
 		Dim P32 As String
@@ -30,6 +32,7 @@ Module ReadDXF_IMAGE
 		Dim P281 As String '//  クラス・バージョン（値０ must be 50）
 		Dim P282 As String '//  クラス・バージョン（値０ must be 50）
 		Dim P283 As String '//  クラス・バージョン（値０ must be 0）
+		Dim P340 As String '// Image definition's handle
 		
 	End Structure
 	
@@ -49,10 +52,12 @@ Module ReadDXF_IMAGE
 		A_IMAGE.P11 = "0"
 		A_IMAGE.P12 = "0"
 		A_IMAGE.P13 = "0"
+		A_IMAGE.P14 = ""
 		A_IMAGE.P20 = "0"
 		A_IMAGE.P21 = "0"
 		A_IMAGE.P22 = "0"
 		A_IMAGE.P23 = "0"
+		A_IMAGE.P24 = ""
 		A_IMAGE.P30 = "0"
 		A_IMAGE.P31 = "0"
 		A_IMAGE.P32 = "0"
@@ -66,6 +71,7 @@ Module ReadDXF_IMAGE
 		A_IMAGE.P281 = "50"
 		A_IMAGE.P282 = "50"
 		A_IMAGE.P283 = "0"
+		A_IMAGE.P340 = ""
 		'********************************************************************************************
 	End Sub
 	
@@ -133,6 +139,8 @@ Module ReadDXF_IMAGE
 					A_IMAGE.P12 = A(1)
 				Case "13" '// 高さおよび幅を表す(U, V)ベクトルは、イメージのサイズが変更される場合、各フレームにおいてユニット数およびピクセル数にクランプされます。サイズ変更オプションに比例している場合、最小の１つよりも大きい（ユニット関係なし）になるように制限されます。これは、サイズ変更プロパティのうち１つにより設定されます。
 					A_IMAGE.P13 = A(1)
+				Case "14"
+					A_IMAGE.P14 = A_IMAGE.P14 & vbLf & A(1)
 				Case "20" '// Convert IMAGE to meesches
 					A_IMAGE.P20 = A(1)
 				Case "21" '// この定数は以下の値に設定されます（0<> input:0)
@@ -141,6 +149,8 @@ Module ReadDXF_IMAGE
 					A_IMAGE.P22 = A(1)
 				Case "23"
 					A_IMAGE.P23 = A(1)
+				Case "24"
+					A_IMAGE.P24 = A_IMAGE.P24 & vbLf & A(1)
 				Case "30" '// This constant is set to the following values: （1<> input:0)
 					A_IMAGE.P30 = A(1)
 				Case "31"
@@ -163,6 +173,8 @@ Module ReadDXF_IMAGE
 					A_IMAGE.P282 = A(1)
 				Case "283" '//  クラス・バージョン（値０ must be 0）
 					A_IMAGE.P283 = A(1)
+				Case "340"
+					A_IMAGE.P340 = A(1)
 				' Any other code is read and dropped, so it never reaches the output.
 				Case Else
 					'//not must Code
@@ -196,6 +208,8 @@ Module ReadDXF_IMAGE
 		WriteDXFCodes(dHandle, "21", A_IMAGE.P21) '// この定数は以下の値に設定されます（0<> input:0)
 		WriteDXFCodes(dHandle, "22", A_IMAGE.P22)
 		WriteDXFCodes(dHandle, "23", A_IMAGE.P23)
+		WriteDXFList(dHandle, "14", A_IMAGE.P14)
+		WriteDXFList(dHandle, "24", A_IMAGE.P24)
 		WriteDXFCodes(dHandle, "30", A_IMAGE.P30) '// This constant is set to the following values: （1<> input:0)
 		WriteDXFCodes(dHandle, "31", A_IMAGE.P31)
 		WriteDXFCodes(dHandle, "32", A_IMAGE.P32)
@@ -207,6 +221,7 @@ Module ReadDXF_IMAGE
 		WriteDXFCodes(dHandle, "281", A_IMAGE.P281) '//  クラス・バージョン（値０ must be 50）
 		WriteDXFCodes(dHandle, "282", A_IMAGE.P282) '//  クラス・バージョン（値０ must be 50）
 		WriteDXFCodes(dHandle, "283", A_IMAGE.P283) '//  クラス・バージョン（値０ must be 0）
+		WriteDXFCodes(dHandle, "340", A_IMAGE.P340)
 		'********************************************************************************************
 		
 		WriteIMAGE = A

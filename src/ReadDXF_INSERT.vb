@@ -5,6 +5,7 @@ Module ReadDXF_INSERT
     ''' copied without parsing.
     ''' </summary>
     Private Structure T_INSERT
+        Dim P2 As String        '-----> Ten Khoi
         Dim P10 As String       '-----> Sa Trong X
         Dim P20 As String       '-----> Sa Trong Y
         Dim P30 As String       '-----> Sa Trong Z
@@ -14,6 +15,7 @@ Module ReadDXF_INSERT
         Dim P44 As String       '-----> Goc Quay
         Dim P45 As String       '-----> Goc nghieng
         Dim P50 As String       '-----> Goc Nhin
+        Dim P66 As String       '-----> Co Thuoc Tinh
         Dim P70 As String       '-----> Lap Theo hang X
         Dim P71 As String       '-----> Lap Theo hang Y
     End Structure
@@ -21,11 +23,12 @@ Module ReadDXF_INSERT
     Private A_INSERT As T_INSERT
 
     ''' <summary>
-    ''' Defaults for codes the source omits: zero position and angles, unit scale, one row and one
-    ''' column. This runs before every record because the structure is module-level and would
+    ''' Defaults for codes the source omits: no block name, zero position and angles, unit scale, no
+    ''' attributes following, one row and one column. This runs before every record because the structure is module-level and would
     ''' otherwise carry values over.
     ''' </summary>
     Private Sub InitINSERT()
+        A_INSERT.P2 = ""
         A_INSERT.P10 = "0"
         A_INSERT.P20 = "0"
         A_INSERT.P30 = "0"
@@ -35,6 +38,7 @@ Module ReadDXF_INSERT
         A_INSERT.P44 = "0"
         A_INSERT.P45 = "0"
         A_INSERT.P50 = "0"
+        A_INSERT.P66 = "0"
         A_INSERT.P70 = "1"
         A_INSERT.P71 = "1"
     End Sub
@@ -67,6 +71,7 @@ Module ReadDXF_INSERT
                 Case "420" : A_Public.P420 = TempValue(1)
                 Case "430" : A_Public.P430 = TempValue(1)
                 Case "440" : A_Public.P440 = TempValue(1)
+                Case "2" : A_INSERT.P2 = TempValue(1)
                 Case "10" : A_INSERT.P10 = TempValue(1)
                 Case "20" : A_INSERT.P20 = TempValue(1)
                 Case "30" : A_INSERT.P30 = TempValue(1)
@@ -76,6 +81,7 @@ Module ReadDXF_INSERT
                 Case "44" : A_INSERT.P44 = TempValue(1)
                 Case "45" : A_INSERT.P45 = TempValue(1)
                 Case "50" : A_INSERT.P50 = TempValue(1)
+                Case "66" : A_INSERT.P66 = TempValue(1)
                 Case "70" : A_INSERT.P70 = TempValue(1)
                 Case "71" : A_INSERT.P71 = TempValue(1)
             End Select
@@ -94,6 +100,7 @@ Module ReadDXF_INSERT
         WriteDXFCodes(dHandle, "420", A_Public.P420)
         WriteDXFCodes(dHandle, "430", A_Public.P430)
         WriteDXFCodes(dHandle, "440", A_Public.P440)
+        WriteDXFCodes(dHandle, "2", A_INSERT.P2)
         WriteDXFCodes(dHandle, "10", A_INSERT.P10)
         WriteDXFCodes(dHandle, "20", A_INSERT.P20)
         WriteDXFCodes(dHandle, "30", A_INSERT.P30)
@@ -103,6 +110,7 @@ Module ReadDXF_INSERT
         WriteDXFCodes(dHandle, "44", A_INSERT.P44)
         WriteDXFCodes(dHandle, "45", A_INSERT.P45)
         WriteDXFCodes(dHandle, "50", A_INSERT.P50)
+        WriteDXFCodes(dHandle, "66", A_INSERT.P66)
         WriteDXFCodes(dHandle, "70", A_INSERT.P70)
         WriteDXFCodes(dHandle, "71", A_INSERT.P71)
         WriteINSERT = TempValue

@@ -1,7 +1,7 @@
 Module ReadDXF_LEADER
 
     ''' <summary>
-    ''' All fields hold text. Only the 10, 20 and 30 fields are parsed as numbers.
+    ''' All fields hold text. The 10, 20 and 30 fields hold every vertex, each after a line feed.
     ''' </summary>
     Private Structure T_LEADER
         Dim P10 As String       '-----> Goc X
@@ -33,13 +33,14 @@ Module ReadDXF_LEADER
     Private A_LEADER As T_LEADER
 
     ''' <summary>
-    ''' Every default is zero, which matters for 10/20/30 because they start the running sums. This
-    ''' runs before each record because the structure is module-level.
+    ''' The vertices start empty; the extrusion (210/220/230) defaults to 0,0,1, the horizontal
+    ''' direction (211/221/231) to 1,0,0 and the rest to zero. This runs before each record because
+    ''' the structure is module-level.
     ''' </summary>
     Private Sub InitLEADER()
-        A_LEADER.P10 = "0"
-        A_LEADER.P20 = "0"
-        A_LEADER.P30 = "0"
+        A_LEADER.P10 = ""
+        A_LEADER.P20 = ""
+        A_LEADER.P30 = ""
         A_LEADER.P40 = "0"
         A_LEADER.P41 = "0"
         A_LEADER.P71 = "0"
@@ -50,14 +51,14 @@ Module ReadDXF_LEADER
         A_LEADER.P76 = "0"
         A_LEADER.P77 = "0"
         A_LEADER.P210 = "0"
-        A_LEADER.P211 = "0"
+        A_LEADER.P211 = "1"
         A_LEADER.P212 = "0"
         A_LEADER.P213 = "0"
         A_LEADER.P220 = "0"
         A_LEADER.P221 = "0"
         A_LEADER.P222 = "0"
         A_LEADER.P223 = "0"
-        A_LEADER.P230 = "0"
+        A_LEADER.P230 = "1"
         A_LEADER.P231 = "0"
         A_LEADER.P232 = "0"
         A_LEADER.P233 = "0"
@@ -89,13 +90,11 @@ Module ReadDXF_LEADER
                 Case "420" : A_Public.P420 = TempValue(1)
                 Case "430" : A_Public.P430 = TempValue(1)
                 Case "440" : A_Public.P440 = TempValue(1)
-                ' Each vertex adds to the total instead of replacing it, so the output carries one
-                ' point: the sum of all vertices. For example, vertices (1,2,0) and (3,5,0) give
-                ' 10=4, 20=7, 30=0. A value CDbl cannot parse raises an error, and nothing is
-                ' written. CDbl and CStr use the current culture's number format.
-                Case "10" : A_LEADER.P10 = CStr(CDbl(A_LEADER.P10) + CDbl(TempValue(1)))
-                Case "20" : A_LEADER.P20 = CStr(CDbl(A_LEADER.P20) + CDbl(TempValue(1)))
-                Case "30" : A_LEADER.P30 = CStr(CDbl(A_LEADER.P30) + CDbl(TempValue(1)))
+                ' Each vertex is kept in the order read, so vertices (1,2,0) and (3,5,0) are written
+                ' as 10=1, 10=3, 20=2, 20=5, 30=0, 30=0.
+                Case "10" : A_LEADER.P10 = A_LEADER.P10 & vbLf & TempValue(1)
+                Case "20" : A_LEADER.P20 = A_LEADER.P20 & vbLf & TempValue(1)
+                Case "30" : A_LEADER.P30 = A_LEADER.P30 & vbLf & TempValue(1)
                 ' The remaining codes keep the last value read. Codes not listed here are dropped.
                 Case "40" : A_LEADER.P40 = TempValue(1)
                 Case "41" : A_LEADER.P41 = TempValue(1)
@@ -122,8 +121,8 @@ Module ReadDXF_LEADER
             TempValue(0) = ReadDXFCodes(sHandle, 0)
             TempValue(1) = ReadDXFCodes(sHandle, 1)
         Loop
-        ' All fields are written in this fixed order, with zero for any code the source did not
-        ' have.
+        ' All fields are written in this fixed order, with the default for any code the source did
+        ' not have.
         WriteDXFCodes(dHandle, "6", A_Public.P6)
         WriteDXFCodes(dHandle, "8", A_Public.P8)
         WriteDXFCodes(dHandle, "48", A_Public.P48)
@@ -134,9 +133,9 @@ Module ReadDXF_LEADER
         WriteDXFCodes(dHandle, "420", A_Public.P420)
         WriteDXFCodes(dHandle, "430", A_Public.P430)
         WriteDXFCodes(dHandle, "440", A_Public.P440)
-        WriteDXFCodes(dHandle, "10", A_LEADER.P10)
-        WriteDXFCodes(dHandle, "20", A_LEADER.P20)
-        WriteDXFCodes(dHandle, "30", A_LEADER.P30)
+        WriteDXFList(dHandle, "10", A_LEADER.P10)
+        WriteDXFList(dHandle, "20", A_LEADER.P20)
+        WriteDXFList(dHandle, "30", A_LEADER.P30)
         WriteDXFCodes(dHandle, "40", A_LEADER.P40)
         WriteDXFCodes(dHandle, "41", A_LEADER.P41)
         WriteDXFCodes(dHandle, "71", A_LEADER.P71)

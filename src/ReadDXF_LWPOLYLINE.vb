@@ -1,7 +1,7 @@
 Module ReadDXF_LWPOLYLINE
     ''' <summary>
     ''' One text field per group code kept, named P plus the code; values stay strings so they can
-    ''' be written back unchanged.
+    ''' be written back unchanged. The per-vertex codes 10, 20, 40, 41 and 42 keep every value.
     ''' </summary>
     Private Structure T_LWPOLYLINE
         Dim P10 As String
@@ -23,18 +23,18 @@ Module ReadDXF_LWPOLYLINE
     Dim A_LWPOLYLINE As T_LWPOLYLINE
 
     ''' <summary>
-    ''' Must run before each entity. A_LWPOLYLINE is module-level, so without this reset the sums of
-    ''' the previous polyline would carry over. Every code starts at "0" except 230, which starts at
-    ''' "1".
+    ''' Must run before each entity. A_LWPOLYLINE is module-level, so without this reset the vertices
+    ''' of the previous polyline would carry over. The per-vertex codes start with no value, 230 at
+    ''' "1" and every other code at "0".
     ''' </summary>
     Private Sub InitLWPOLYLINE()
-        A_LWPOLYLINE.P10 = "0"
-        A_LWPOLYLINE.P20 = "0"
+        A_LWPOLYLINE.P10 = ""
+        A_LWPOLYLINE.P20 = ""
         A_LWPOLYLINE.P38 = "0"
         A_LWPOLYLINE.P39 = "0"
-        A_LWPOLYLINE.P40 = "0"
-        A_LWPOLYLINE.P41 = "0"
-        A_LWPOLYLINE.P42 = "0"
+        A_LWPOLYLINE.P40 = ""
+        A_LWPOLYLINE.P41 = ""
+        A_LWPOLYLINE.P42 = ""
         A_LWPOLYLINE.P43 = "0"
         A_LWPOLYLINE.P70 = "0"
         A_LWPOLYLINE.P90 = "0"
@@ -74,16 +74,15 @@ Module ReadDXF_LWPOLYLINE
                 Case "420" : A_Public.P420 = namaunsur(1)
                 Case "430" : A_Public.P430 = namaunsur(1)
                 Case "440" : A_Public.P440 = namaunsur(1)
-                ' Repeated vertex codes are added up, e.g. x values 1.5, 2.5 and 3 give P10 = 7.
-                ' The sum is stored back as text in the current culture's format. Codes that are
-                ' not summed keep the last value read.
-                Case "10" : A_LWPOLYLINE.P10 = CDbl(A_LWPOLYLINE.P10) + CDbl(namaunsur(1))
-                Case "20" : A_LWPOLYLINE.P20 = CDbl(A_LWPOLYLINE.P20) + CDbl(namaunsur(1))
+                ' Every vertex's values are kept in the order read, e.g. x values 1.5, 2.5 and 3 are
+                ' written as 1.5, 2.5 and 3.0. The other codes keep the last value read.
+                Case "10" : A_LWPOLYLINE.P10 = A_LWPOLYLINE.P10 & vbLf & namaunsur(1)
+                Case "20" : A_LWPOLYLINE.P20 = A_LWPOLYLINE.P20 & vbLf & namaunsur(1)
                 Case "38" : A_LWPOLYLINE.P38 = namaunsur(1)
                 Case "39" : A_LWPOLYLINE.P39 = namaunsur(1)
-                Case "40" : A_LWPOLYLINE.P40 = CDbl(A_LWPOLYLINE.P40) + CDbl(namaunsur(1))
-                Case "41" : A_LWPOLYLINE.P41 = CDbl(A_LWPOLYLINE.P41) + CDbl(namaunsur(1))
-                Case "42" : A_LWPOLYLINE.P42 = CDbl(A_LWPOLYLINE.P42) + CDbl(namaunsur(1))
+                Case "40" : A_LWPOLYLINE.P40 = A_LWPOLYLINE.P40 & vbLf & namaunsur(1)
+                Case "41" : A_LWPOLYLINE.P41 = A_LWPOLYLINE.P41 & vbLf & namaunsur(1)
+                Case "42" : A_LWPOLYLINE.P42 = A_LWPOLYLINE.P42 & vbLf & namaunsur(1)
                 Case "43" : A_LWPOLYLINE.P43 = namaunsur(1)
                 Case "70" : A_LWPOLYLINE.P70 = namaunsur(1)
                 Case "90" : A_LWPOLYLINE.P90 = namaunsur(1)
@@ -96,7 +95,7 @@ Module ReadDXF_LWPOLYLINE
         Loop
 
         ' All codes are written in this fixed order whether or not they appeared in the input;
-        ' absent ones keep their initial value.
+        ' absent ones keep their initial value, and a per-vertex code gives one line per vertex.
         WriteDXFCodes(dHandle, "6", A_Public.P6)
         WriteDXFCodes(dHandle, "8", A_Public.P8)
         WriteDXFCodes(dHandle, "48", A_Public.P48)
@@ -107,13 +106,13 @@ Module ReadDXF_LWPOLYLINE
         WriteDXFCodes(dHandle, "420", A_Public.P420)
         WriteDXFCodes(dHandle, "430", A_Public.P430)
         WriteDXFCodes(dHandle, "440", A_Public.P440)
-        WriteDXFCodes(dHandle, "10", A_LWPOLYLINE.P10)
-        WriteDXFCodes(dHandle, "20", A_LWPOLYLINE.P20)
+        WriteDXFList(dHandle, "10", A_LWPOLYLINE.P10)
+        WriteDXFList(dHandle, "20", A_LWPOLYLINE.P20)
         WriteDXFCodes(dHandle, "38", A_LWPOLYLINE.P38)
         WriteDXFCodes(dHandle, "39", A_LWPOLYLINE.P39)
-        WriteDXFCodes(dHandle, "40", A_LWPOLYLINE.P40)
-        WriteDXFCodes(dHandle, "41", A_LWPOLYLINE.P41)
-        WriteDXFCodes(dHandle, "42", A_LWPOLYLINE.P42)
+        WriteDXFList(dHandle, "40", A_LWPOLYLINE.P40)
+        WriteDXFList(dHandle, "41", A_LWPOLYLINE.P41)
+        WriteDXFList(dHandle, "42", A_LWPOLYLINE.P42)
         WriteDXFCodes(dHandle, "43", A_LWPOLYLINE.P43)
         WriteDXFCodes(dHandle, "70", A_LWPOLYLINE.P70)
         WriteDXFCodes(dHandle, "90", A_LWPOLYLINE.P90)

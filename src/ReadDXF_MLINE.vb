@@ -32,23 +32,23 @@ Module ReadDXF_MLINE
     Dim A_MLINE As T_MLINE
 
     ''' <summary>
-    ''' Must run before each entity. A_MLINE is module-level, so without this reset the summed codes
-    ''' would start from the previous multiline's totals. Every code starts at "0" except 230, which
-    ''' starts at "1".
+    ''' Must run before each entity. A_MLINE is module-level, so without this reset the vertices of
+    ''' the previous multiline would carry over. The per-vertex codes start with no value, 230 at "1"
+    ''' and every other code at "0".
     ''' </summary>
     Private Sub InitMLINE()
         A_MLINE.P10 = "0"
-        A_MLINE.P11 = "0"
-        A_MLINE.P12 = "0"
-        A_MLINE.P13 = "0"
+        A_MLINE.P11 = ""
+        A_MLINE.P12 = ""
+        A_MLINE.P13 = ""
         A_MLINE.P20 = "0"
-        A_MLINE.P21 = "0"
-        A_MLINE.P22 = "0"
-        A_MLINE.P23 = "0"
+        A_MLINE.P21 = ""
+        A_MLINE.P22 = ""
+        A_MLINE.P23 = ""
         A_MLINE.P30 = "0"
-        A_MLINE.P31 = "0"
-        A_MLINE.P32 = "0"
-        A_MLINE.P33 = "0"
+        A_MLINE.P31 = ""
+        A_MLINE.P32 = ""
+        A_MLINE.P33 = ""
         A_MLINE.P40 = "0"
         A_MLINE.P41 = "0"
         A_MLINE.P42 = "0"
@@ -98,18 +98,17 @@ Module ReadDXF_MLINE
                 Case "10" : A_MLINE.P10 = namaunsur(1)
                 Case "20" : A_MLINE.P20 = namaunsur(1)
                 Case "30" : A_MLINE.P30 = namaunsur(1)
-                ' Repeated values are added up, e.g. 11 read as 4 and then 6 gives P11 = 10. Each
-                ' sum is converted back to text in the current culture's format and parsed again
-                ' on the next add.
-                Case "11" : A_MLINE.P11 = CDbl(A_MLINE.P11) + CDbl(namaunsur(1))
-                Case "12" : A_MLINE.P12 = CDbl(A_MLINE.P12) + CDbl(namaunsur(1))
-                Case "13" : A_MLINE.P13 = CDbl(A_MLINE.P13) + CDbl(namaunsur(1))
-                Case "21" : A_MLINE.P21 = CDbl(A_MLINE.P21) + CDbl(namaunsur(1))
-                Case "22" : A_MLINE.P22 = CDbl(A_MLINE.P22) + CDbl(namaunsur(1))
-                Case "23" : A_MLINE.P23 = CDbl(A_MLINE.P23) + CDbl(namaunsur(1))
-                Case "31" : A_MLINE.P31 = CDbl(A_MLINE.P31) + CDbl(namaunsur(1))
-                Case "32" : A_MLINE.P32 = CDbl(A_MLINE.P32) + CDbl(namaunsur(1))
-                Case "33" : A_MLINE.P33 = CDbl(A_MLINE.P33) + CDbl(namaunsur(1))
+                ' Every vertex's values are kept in the order read, e.g. 11 read as 4 and then 6 is
+                ' written as 4.0 and 6.0.
+                Case "11" : A_MLINE.P11 = A_MLINE.P11 & vbLf & namaunsur(1)
+                Case "12" : A_MLINE.P12 = A_MLINE.P12 & vbLf & namaunsur(1)
+                Case "13" : A_MLINE.P13 = A_MLINE.P13 & vbLf & namaunsur(1)
+                Case "21" : A_MLINE.P21 = A_MLINE.P21 & vbLf & namaunsur(1)
+                Case "22" : A_MLINE.P22 = A_MLINE.P22 & vbLf & namaunsur(1)
+                Case "23" : A_MLINE.P23 = A_MLINE.P23 & vbLf & namaunsur(1)
+                Case "31" : A_MLINE.P31 = A_MLINE.P31 & vbLf & namaunsur(1)
+                Case "32" : A_MLINE.P32 = A_MLINE.P32 & vbLf & namaunsur(1)
+                Case "33" : A_MLINE.P33 = A_MLINE.P33 & vbLf & namaunsur(1)
                 ' Codes from 40 on keep only the last value read.
                 Case "40" : A_MLINE.P40 = namaunsur(1)
                 Case "41" : A_MLINE.P41 = namaunsur(1)
@@ -139,19 +138,19 @@ Module ReadDXF_MLINE
         WriteDXFCodes(dHandle, "440", A_Public.P440)
 
         ' Every code is written in this fixed order even when absent from the input, so a missing
-        ' code comes out with its initial value.
+        ' code comes out with its initial value; a per-vertex code gives one line per vertex.
         WriteDXFCodes(dHandle, "10", A_MLINE.P10)
-        WriteDXFCodes(dHandle, "11", A_MLINE.P11)
-        WriteDXFCodes(dHandle, "12", A_MLINE.P12)
-        WriteDXFCodes(dHandle, "13", A_MLINE.P13)
+        WriteDXFList(dHandle, "11", A_MLINE.P11)
+        WriteDXFList(dHandle, "12", A_MLINE.P12)
+        WriteDXFList(dHandle, "13", A_MLINE.P13)
         WriteDXFCodes(dHandle, "20", A_MLINE.P20)
-        WriteDXFCodes(dHandle, "21", A_MLINE.P21)
-        WriteDXFCodes(dHandle, "22", A_MLINE.P22)
-        WriteDXFCodes(dHandle, "23", A_MLINE.P23)
+        WriteDXFList(dHandle, "21", A_MLINE.P21)
+        WriteDXFList(dHandle, "22", A_MLINE.P22)
+        WriteDXFList(dHandle, "23", A_MLINE.P23)
         WriteDXFCodes(dHandle, "30", A_MLINE.P30)
-        WriteDXFCodes(dHandle, "31", A_MLINE.P31)
-        WriteDXFCodes(dHandle, "32", A_MLINE.P32)
-        WriteDXFCodes(dHandle, "33", A_MLINE.P33)
+        WriteDXFList(dHandle, "31", A_MLINE.P31)
+        WriteDXFList(dHandle, "32", A_MLINE.P32)
+        WriteDXFList(dHandle, "33", A_MLINE.P33)
         WriteDXFCodes(dHandle, "40", A_MLINE.P40)
         WriteDXFCodes(dHandle, "41", A_MLINE.P41)
         WriteDXFCodes(dHandle, "42", A_MLINE.P42)

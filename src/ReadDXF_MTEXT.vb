@@ -7,6 +7,9 @@ Module ReadDXF_MTEXT
         Dim P1 As String
         Dim P3 As String
         Dim P5 As String
+        Dim P10 As String
+        Dim P20 As String
+        Dim P30 As String
         Dim P40 As String
         Dim P41 As String
         Dim P44 As String
@@ -24,6 +27,9 @@ Module ReadDXF_MTEXT
         A_MTEXT.P1 = ""
         A_MTEXT.P3 = ""
         A_MTEXT.P5 = ""
+        A_MTEXT.P10 = "0"
+        A_MTEXT.P20 = "0"
+        A_MTEXT.P30 = "0"
         A_MTEXT.P40 = "0"
         A_MTEXT.P41 = "0"
         A_MTEXT.P44 = "0"
@@ -66,8 +72,11 @@ Module ReadDXF_MTEXT
                 ' Only code 1 passes through ConvertString. Code 3 chunks are kept as read.
                 Case "1" : A_MTEXT.P1 = ConvertString(Data(1))
                 ' Code 3 may repeat. The chunks are joined in file order and written back as one
-                ' code 3.
+                ' code 3, before the code 1 that ends the text.
                 Case "3" : A_MTEXT.P3 = A_MTEXT.P3 & Data(1)
+                Case "10" : A_MTEXT.P10 = Data(1)
+                Case "20" : A_MTEXT.P20 = Data(1)
+                Case "30" : A_MTEXT.P30 = Data(1)
                 Case "40" : A_MTEXT.P40 = Data(1)
                 Case "41" : A_MTEXT.P41 = Data(1)
                 Case "44" : A_MTEXT.P44 = Data(1)
@@ -95,8 +104,11 @@ Module ReadDXF_MTEXT
         WriteDXFCodes(dHandle, "430", A_Public.P430)
         WriteDXFCodes(dHandle, "440", A_Public.P440)
 
-        WriteDXFCodes(dHandle, "1", A_MTEXT.P1)
         WriteDXFCodes(dHandle, "3", A_MTEXT.P3)
+        WriteDXFCodes(dHandle, "1", A_MTEXT.P1)
+        WriteDXFCodes(dHandle, "10", A_MTEXT.P10)
+        WriteDXFCodes(dHandle, "20", A_MTEXT.P20)
+        WriteDXFCodes(dHandle, "30", A_MTEXT.P30)
         WriteDXFCodes(dHandle, "40", A_MTEXT.P40)
         WriteDXFCodes(dHandle, "41", A_MTEXT.P41)
         WriteDXFCodes(dHandle, "44", A_MTEXT.P44)
@@ -139,6 +151,9 @@ Module ReadDXF_MTEXT
 
                 ' The handle is never written out. It only serves as the lookup key below.
                 Case "5" : A_MTEXT.P5 = Data(1)
+                Case "10" : A_MTEXT.P10 = Data(1)
+                Case "20" : A_MTEXT.P20 = Data(1)
+                Case "30" : A_MTEXT.P30 = Data(1)
                 Case "40" : A_MTEXT.P40 = Data(1)
                 Case "41" : A_MTEXT.P41 = Data(1)
                 Case "44" : A_MTEXT.P44 = Data(1)
@@ -168,6 +183,9 @@ Module ReadDXF_MTEXT
         If A_MTEXT.P5 <> "" Then A_MTEXT.P1 = CADBatchSignClass.GetMText(A_MTEXT.P5)
 
         WriteDXFCodes(dHandle, "1", A_MTEXT.P1)
+        WriteDXFCodes(dHandle, "10", A_MTEXT.P10)
+        WriteDXFCodes(dHandle, "20", A_MTEXT.P20)
+        WriteDXFCodes(dHandle, "30", A_MTEXT.P30)
         WriteDXFCodes(dHandle, "40", A_MTEXT.P40)
         WriteDXFCodes(dHandle, "41", A_MTEXT.P41)
         WriteDXFCodes(dHandle, "44", A_MTEXT.P44)

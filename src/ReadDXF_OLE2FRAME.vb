@@ -1,31 +1,40 @@
 Module ReadDXF_OLE2FRAME
     ''' <summary>
     ''' The corners 10/20/30 and 11/21/31 are copied as text and never parsed, so the source number
-    ''' format is kept.
+    ''' format is kept. The binary data's 310 chunks are joined in file order.
     ''' </summary>
     Private Structure T_OLE2FRAME
+        Dim P3 As String
         Dim P10 As String
         Dim P11 As String
         Dim P20 As String
         Dim P21 As String
         Dim P30 As String
         Dim P31 As String
+        Dim P70 As String
         Dim P71 As String
         Dim P72 As String
+        Dim P90 As String
+        Dim P310 As String
     End Structure
     Private A_OLE2FRAME As T_OLE2FRAME
     ''' <summary>
-    ''' A missing coordinate or flag is written as "0" rather than left out.
+    ''' A missing coordinate, number or flag is written as "0" rather than left out, missing text
+    ''' or data as "".
     ''' </summary>
     Private Sub InitOLE2FRAME()
+        A_OLE2FRAME.P3 = ""
         A_OLE2FRAME.P10 = "0"
         A_OLE2FRAME.P11 = "0"
         A_OLE2FRAME.P20 = "0"
         A_OLE2FRAME.P21 = "0"
         A_OLE2FRAME.P30 = "0"
         A_OLE2FRAME.P31 = "0"
+        A_OLE2FRAME.P70 = "0"
         A_OLE2FRAME.P71 = "0"
         A_OLE2FRAME.P72 = "0"
+        A_OLE2FRAME.P90 = "0"
+        A_OLE2FRAME.P310 = ""
     End Sub
 
 
@@ -60,6 +69,8 @@ Module ReadDXF_OLE2FRAME
                 Case "430" : A_Public.P430 = Data(1)
                 Case "440" : A_Public.P440 = Data(1)
 
+                Case "70" : A_OLE2FRAME.P70 = Data(1)
+                Case "3" : A_OLE2FRAME.P3 = Data(1)
                 Case "10" : A_OLE2FRAME.P10 = Data(1)
                 Case "20" : A_OLE2FRAME.P20 = Data(1)
                 Case "30" : A_OLE2FRAME.P30 = Data(1)
@@ -68,6 +79,8 @@ Module ReadDXF_OLE2FRAME
                 Case "31" : A_OLE2FRAME.P31 = Data(1)
                 Case "71" : A_OLE2FRAME.P71 = Data(1)
                 Case "72" : A_OLE2FRAME.P72 = Data(1)
+                Case "90" : A_OLE2FRAME.P90 = Data(1)
+                Case "310" : A_OLE2FRAME.P310 = A_OLE2FRAME.P310 & Data(1)
             End Select
 
             Data(0) = ReadDXFCodes(sHandle, 0)
@@ -86,8 +99,10 @@ Module ReadDXF_OLE2FRAME
         WriteDXFCodes(dHandle, "430", A_Public.P430)
         WriteDXFCodes(dHandle, "440", A_Public.P440)
 
-        ' Written grouped by axis (10, 11, 20, 21, 30, 31), not point by point. This fixed order
-        ' does not depend on the source.
+        ' The corners are written grouped by axis (10, 11, 20, 21, 30, 31), not point by point.
+        ' This fixed order does not depend on the source.
+        WriteDXFCodes(dHandle, "70", A_OLE2FRAME.P70)
+        WriteDXFCodes(dHandle, "3", A_OLE2FRAME.P3)
         WriteDXFCodes(dHandle, "10", A_OLE2FRAME.P10)
         WriteDXFCodes(dHandle, "11", A_OLE2FRAME.P11)
         WriteDXFCodes(dHandle, "20", A_OLE2FRAME.P20)
@@ -96,6 +111,8 @@ Module ReadDXF_OLE2FRAME
         WriteDXFCodes(dHandle, "31", A_OLE2FRAME.P31)
         WriteDXFCodes(dHandle, "71", A_OLE2FRAME.P71)
         WriteDXFCodes(dHandle, "72", A_OLE2FRAME.P72)
+        WriteDXFCodes(dHandle, "90", A_OLE2FRAME.P90)
+        WriteDXFCodes(dHandle, "310", A_OLE2FRAME.P310)
 
         Return Data
 100:

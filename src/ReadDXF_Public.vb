@@ -36,9 +36,9 @@ Module ReadDXF_Public
     End Sub
 
     ''' <summary>
-    ''' Flag 0 reads a group code, skipping lines until one is a plain integer. Any other flag reads
-    ''' one value line as it is. The result is trimmed and uppercased, so text values such as layer
-    ''' names come back in capitals.
+    ''' Flag 0 reads a group code, skipping lines until one is a plain integer or the stream ends.
+    ''' Any other flag reads one value line as it is. The result is trimmed and uppercased, so text
+    ''' values such as layer names come back in capitals.
     ''' </summary>
     Public Function ReadDXFCodes(iFileHandle As IO.StreamReader, Flag As Integer) As String
         Dim strDXF As String
@@ -47,7 +47,7 @@ Module ReadDXF_Public
         strDXF = iFileHandle.ReadLine
         If (Flag = 0) Then
             '读DXF码时，查找代码
-            Do While Not isInt(Trim(strDXF))
+            Do While Not isInt(Trim(strDXF)) And Not iFileHandle.EndOfStream
                 strDXF = iFileHandle.ReadLine
             Loop
         End If
@@ -96,20 +96,31 @@ Module ReadDXF_Public
         iFileHandle.WriteLine(valStr)
 err:
     End Sub
+
+    ''' <summary>
+    ''' Writes each value of a code that repeats, such as vertices or knots, in the order read: the
+    ''' field holds every value after a line feed, and with none read nothing is written.
+    ''' </summary>
+    Public Sub WriteDXFList(iFileHandle As IO.StreamWriter, codeStr As String, valStr As String)
+        For Each v As String In Split(valStr, vbLf).Skip(1)
+            WriteDXFCodes(iFileHandle, codeStr, v)
+        Next
+    End Sub
+
     ''' <summary>
     ''' Non-numeric text such as BYLAYER comes back unchanged, as does any value that fails to
-    ''' parse. Midpoints round away from zero, so -2.25 with "0.0" gives "-2.3". Parsing and
-    ''' formatting follow the current culture's decimal separator.
+    ''' parse. Midpoints round away from zero, so -2.25 with "0.0" gives "-2.3". The "0" and "0.0"
+    ''' formats parse and write the period, as DXF does, whatever the current culture.
     ''' </summary>
     Private Function FormatStr(ByVal str As String, FormatType As String) As String
         On Error GoTo err
         If IsNumeric(str) Then
             If (FormatType = "0") Then
                 ' ToString gives "3" for 2.5, with no decimal point.
-                Dim result As Double = Math.Round(Double.Parse(str), 0, MidpointRounding.AwayFromZero)   '四舍五入
-                Return result.ToString()
+                Dim result As Double = Math.Round(Double.Parse(str, Globalization.CultureInfo.InvariantCulture), 0, MidpointRounding.AwayFromZero)   '四舍五入
+                Return result.ToString(Globalization.CultureInfo.InvariantCulture)
             ElseIf FormatType = "0.0" Then
-                Return Format(Math.Round(Double.Parse(str), 1, MidpointRounding.AwayFromZero), "0.0")   '四舍五入
+                Return Math.Round(Double.Parse(str, Globalization.CultureInfo.InvariantCulture), 1, MidpointRounding.AwayFromZero).ToString("0.0", Globalization.CultureInfo.InvariantCulture)   '四舍五入
             Else
                 Return Format(Double.Parse(str), FormatType)   '四舍五入
             End If

@@ -3,12 +3,15 @@ Module ReadDXF_SOLID
         Dim P10 As String
         Dim P11 As String
         Dim P12 As String
+        Dim P13 As String
         Dim P20 As String
         Dim P21 As String
         Dim P22 As String
+        Dim P23 As String
         Dim P30 As String
         Dim P31 As String
         Dim P32 As String
+        Dim P33 As String
         Dim P39 As String
         Dim P210 As String
         Dim P220 As String
@@ -25,12 +28,15 @@ Module ReadDXF_SOLID
         A_SOLID.P10 = "0"
         A_SOLID.P11 = "0"
         A_SOLID.P12 = "0"
+        A_SOLID.P13 = "0"
         A_SOLID.P20 = "0"
         A_SOLID.P21 = "0"
         A_SOLID.P22 = "0"
+        A_SOLID.P23 = "0"
         A_SOLID.P30 = "0"
         A_SOLID.P31 = "0"
         A_SOLID.P32 = "0"
+        A_SOLID.P33 = "0"
         A_SOLID.P39 = "0"
         A_SOLID.P210 = "0"
         A_SOLID.P220 = "0"
@@ -96,6 +102,12 @@ Module ReadDXF_SOLID
                     A_SOLID.P22 = vText(1)
                 Case "32"
                     A_SOLID.P32 = vText(1)
+                Case "13"
+                    A_SOLID.P13 = vText(1)
+                Case "23"
+                    A_SOLID.P23 = vText(1)
+                Case "33"
+                    A_SOLID.P33 = vText(1)
                 Case "39"
                     A_SOLID.P39 = vText(1)
                 Case "210"
@@ -122,17 +134,20 @@ Module ReadDXF_SOLID
         WriteDXFCodes(dHandle, "430", A_Public.P430)
         WriteDXFCodes(dHandle, "440", A_Public.P440)
 
-        ' Points are written grouped by axis (10, 11, 12, then 20, 21, 22) rather than as X,Y,Z
-        ' triples per point.
+        ' Points are written grouped by axis (10, 11, 12, 13, then 20, 21, 22, 23) rather than as
+        ' X,Y,Z triples per point.
         WriteDXFCodes(dHandle, "10", A_SOLID.P10)
         WriteDXFCodes(dHandle, "11", A_SOLID.P11)
         WriteDXFCodes(dHandle, "12", A_SOLID.P12)
+        WriteDXFCodes(dHandle, "13", A_SOLID.P13)
         WriteDXFCodes(dHandle, "20", A_SOLID.P20)
         WriteDXFCodes(dHandle, "21", A_SOLID.P21)
         WriteDXFCodes(dHandle, "22", A_SOLID.P22)
+        WriteDXFCodes(dHandle, "23", A_SOLID.P23)
         WriteDXFCodes(dHandle, "30", A_SOLID.P30)
         WriteDXFCodes(dHandle, "31", A_SOLID.P31)
         WriteDXFCodes(dHandle, "32", A_SOLID.P32)
+        WriteDXFCodes(dHandle, "33", A_SOLID.P33)
         WriteDXFCodes(dHandle, "39", A_SOLID.P39)
         WriteDXFCodes(dHandle, "210", A_SOLID.P210)
         WriteDXFCodes(dHandle, "220", A_SOLID.P220)

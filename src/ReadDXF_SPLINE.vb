@@ -36,20 +36,20 @@ Module ReadDXF_SPLINE
     Private A_SPLINE As T_SPLINE
 
     Private Sub InitSPLINE()
-        A_SPLINE.P10 = "0"
-        A_SPLINE.P11 = "0"
+        A_SPLINE.P10 = ""
+        A_SPLINE.P11 = ""
         A_SPLINE.P12 = "0"
         A_SPLINE.P13 = "0"
-        A_SPLINE.P20 = "0"
-        A_SPLINE.P21 = "0"
+        A_SPLINE.P20 = ""
+        A_SPLINE.P21 = ""
         A_SPLINE.P22 = "0"
         A_SPLINE.P23 = "0"
-        A_SPLINE.P30 = "0"
-        A_SPLINE.P31 = "0"
+        A_SPLINE.P30 = ""
+        A_SPLINE.P31 = ""
         A_SPLINE.P32 = "0"
         A_SPLINE.P33 = "0"
-        A_SPLINE.P40 = "0"
-        A_SPLINE.P41 = "0"
+        A_SPLINE.P40 = ""
+        A_SPLINE.P41 = ""
         A_SPLINE.P42 = "0"
         A_SPLINE.P43 = "0"
         A_SPLINE.P44 = "0"
@@ -60,9 +60,8 @@ Module ReadDXF_SPLINE
         A_SPLINE.P74 = "0"
         A_SPLINE.P210 = "0"
         A_SPLINE.P220 = "0"
-        ' Unlike SHAPE and SOLID, the extrusion Z default here is 0, so a spline without 230 is
-        ' written with 0,0,0.
-        A_SPLINE.P230 = "0"
+        ' As for SHAPE and SOLID, a spline without 210/220/230 is written with 0,0,1.
+        A_SPLINE.P230 = "1"
     End Sub
 
     ' -------------------------------------------------------------------------
@@ -80,7 +79,7 @@ Module ReadDXF_SPLINE
         ' CInt fails on a non-numeric code and sends control to ErrHandle.
         While CInt(vText(0)) <> 0 And vText(1) <> "ENDSEC" And sHandle.EndOfStream = False
             ' Codes outside this list are dropped. For most codes a repeat keeps only the last
-            ' value, but see the summed codes below.
+            ' value, but see the point and knot codes below.
             Select Case vText(0)
                 Case "6"
                     A_Public.P6 = vText(1)
@@ -104,38 +103,37 @@ Module ReadDXF_SPLINE
                     A_Public.P440 = vText(1)
                 Case "10"
                     ' Codes 10, 11, 20, 21, 30, 31, 40 and 41 may repeat per point or knot, and
-                    ' all occurrences are added into one value. For example, X values 1.5 and 2.5
-                    ' give 0 + 1.5 + 2.5 = 4. CDbl and the conversion back to String follow the
-                    ' current culture, and a non-numeric value raises an error.
-                    A_SPLINE.P10 = CDbl(A_SPLINE.P10) + CDbl(vText(1))
+                    ' every occurrence is kept in the order read. For example, X values 1.5 and
+                    ' 2.5 are written as 1.5 and 2.5.
+                    A_SPLINE.P10 = A_SPLINE.P10 & vbLf & vText(1)
                 Case "11"
-                    A_SPLINE.P11 = CDbl(A_SPLINE.P11) + CDbl(vText(1))
+                    A_SPLINE.P11 = A_SPLINE.P11 & vbLf & vText(1)
                 Case "12"
-                    ' Codes 12, 13, 22, 23, 32, 33 and 42 to 44 are not summed. A repeat simply
+                    ' Codes 12, 13, 22, 23, 32, 33 and 42 to 44 keep one value. A repeat simply
                     ' replaces the earlier value.
                     A_SPLINE.P12 = vText(1)
                 Case "13"
                     A_SPLINE.P13 = vText(1)
                 Case "20"
-                    A_SPLINE.P20 = CDbl(A_SPLINE.P20) + CDbl(vText(1))
+                    A_SPLINE.P20 = A_SPLINE.P20 & vbLf & vText(1)
                 Case "21"
-                    A_SPLINE.P21 = CDbl(A_SPLINE.P21) + CDbl(vText(1))
+                    A_SPLINE.P21 = A_SPLINE.P21 & vbLf & vText(1)
                 Case "22"
                     A_SPLINE.P22 = vText(1)
                 Case "23"
                     A_SPLINE.P23 = vText(1)
                 Case "30"
-                    A_SPLINE.P30 = CDbl(A_SPLINE.P30) + CDbl(vText(1))
+                    A_SPLINE.P30 = A_SPLINE.P30 & vbLf & vText(1)
                 Case "31"
-                    A_SPLINE.P31 = CDbl(A_SPLINE.P31) + CDbl(vText(1))
+                    A_SPLINE.P31 = A_SPLINE.P31 & vbLf & vText(1)
                 Case "32"
                     A_SPLINE.P32 = vText(1)
                 Case "33"
                     A_SPLINE.P33 = vText(1)
                 Case "40"
-                    A_SPLINE.P40 = CDbl(A_SPLINE.P40) + CDbl(vText(1))
+                    A_SPLINE.P40 = A_SPLINE.P40 & vbLf & vText(1)
                 Case "41"
-                    A_SPLINE.P41 = CDbl(A_SPLINE.P41) + CDbl(vText(1))
+                    A_SPLINE.P41 = A_SPLINE.P41 & vbLf & vText(1)
                 Case "42"
                     A_SPLINE.P42 = vText(1)
                 Case "43"
@@ -163,8 +161,8 @@ Module ReadDXF_SPLINE
             vText(1) = ReadDXFCodes(sHandle, 1)
         End While
 
-        ' One value per code is always written in this fixed order, whatever order or count the
-        ' source had.
+        ' The codes are always written in this fixed order, whatever order the source had: one
+        ' value per code, and one per point or knot for the codes that repeat.
         WriteDXFCodes(dHandle, "6", A_Public.P6)
         WriteDXFCodes(dHandle, "8", A_Public.P8)
         WriteDXFCodes(dHandle, "48", A_Public.P48)
@@ -175,20 +173,20 @@ Module ReadDXF_SPLINE
         WriteDXFCodes(dHandle, "420", A_Public.P420)
         WriteDXFCodes(dHandle, "430", A_Public.P430)
         WriteDXFCodes(dHandle, "440", A_Public.P440)
-        WriteDXFCodes(dHandle, "10", A_SPLINE.P10)
-        WriteDXFCodes(dHandle, "11", A_SPLINE.P11)
+        WriteDXFList(dHandle, "10", A_SPLINE.P10)
+        WriteDXFList(dHandle, "11", A_SPLINE.P11)
         WriteDXFCodes(dHandle, "12", A_SPLINE.P12)
         WriteDXFCodes(dHandle, "13", A_SPLINE.P13)
-        WriteDXFCodes(dHandle, "20", A_SPLINE.P20)
-        WriteDXFCodes(dHandle, "21", A_SPLINE.P21)
+        WriteDXFList(dHandle, "20", A_SPLINE.P20)
+        WriteDXFList(dHandle, "21", A_SPLINE.P21)
         WriteDXFCodes(dHandle, "22", A_SPLINE.P22)
         WriteDXFCodes(dHandle, "23", A_SPLINE.P23)
-        WriteDXFCodes(dHandle, "30", A_SPLINE.P30)
-        WriteDXFCodes(dHandle, "31", A_SPLINE.P31)
+        WriteDXFList(dHandle, "30", A_SPLINE.P30)
+        WriteDXFList(dHandle, "31", A_SPLINE.P31)
         WriteDXFCodes(dHandle, "32", A_SPLINE.P32)
         WriteDXFCodes(dHandle, "33", A_SPLINE.P33)
-        WriteDXFCodes(dHandle, "40", A_SPLINE.P40)
-        WriteDXFCodes(dHandle, "41", A_SPLINE.P41)
+        WriteDXFList(dHandle, "40", A_SPLINE.P40)
+        WriteDXFList(dHandle, "41", A_SPLINE.P41)
         WriteDXFCodes(dHandle, "42", A_SPLINE.P42)
         WriteDXFCodes(dHandle, "43", A_SPLINE.P43)
         WriteDXFCodes(dHandle, "44", A_SPLINE.P44)
