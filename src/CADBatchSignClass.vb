@@ -1088,7 +1088,7 @@ Err_Renamed:
         Dim TextHandleString As String = ""
 
         Select Case TuKuangType(BlockIndex)
-            Case 1, 2, 3, 4, 100, 101, 108, 109
+            Case 1, 2, 3, 4, 100, 101, 102, 103, 108, 109
                 TextHandleString = AddOneTextObject(SignDate, StyleId, TextSystem, x, y)
             Case 5, 6, 104, 105
                 Dim DateSplit() As String = Split(SignDate, ".")
@@ -1754,7 +1754,7 @@ Err_Renamed:
         Dim DxfCodes() As String
         Dim sw As StreamWriter
         Dim sr As New StreamReader(SouDxfFile, Encoding.Default)
-        sw = New StreamWriter(DesDxfFile, True, Encoding.Default)
+        sw = New StreamWriter(DesDxfFile, False, Encoding.Default)
         ReDim DxfCodes(1)
         On Error GoTo Err_Renamed
         DxfCodes(0) = ReadDXF_Public.ReadDXFCodes(sr, 0)

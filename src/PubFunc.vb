@@ -84,7 +84,7 @@ Err_Process:
             If UBound(objOneCert) > 1 Then
                 CertSubject1 = ""
                 For i = 0 To UBound(objOneCert) - 1
-                    CertSubject1 = CertSubject1 & objOneCert(i)
+                    CertSubject1 = CertSubject1 & IIf(i = 0, "", "\") & objOneCert(i)
                 Next
                 objCertForSearch = objOneCert(UBound(objOneCert))
             Else
@@ -189,7 +189,7 @@ Err_Process:
         End If
 
         objEnc = New CAPICOM.EncryptedData
-        objEnc.Algorithm.Name = CAPICOM.CAPICOM_ENCRYPTION_ALGORITHM.CAPICOM_ENCRYPTION_ALGORITHM_DES
+        objEnc.Algorithm.Name = CAPICOM.CAPICOM_ENCRYPTION_ALGORITHM.CAPICOM_ENCRYPTION_ALGORITHM_AES
         objEnc.Algorithm.KeyLength = CAPICOM.CAPICOM_ENCRYPTION_KEY_LENGTH.CAPICOM_ENCRYPTION_KEY_LENGTH_MAXIMUM
         'Set the encryption password
         objEnc.SetSecret(sKey)
@@ -349,7 +349,7 @@ Exit_Process:
                     Temp = Temp & "1111"
             End Select
         Next
-        Do While Left(Temp, 1) = "0"
+        Do While Len(Temp) > 1 And Left(Temp, 1) = "0"
             Temp = Right(Temp, Len(Temp) - 1)
         Loop
         H_To_B = Temp

@@ -22,6 +22,8 @@ Public Function WriteBinFileInCard(ByVal BinFileName As String, ByVal PINCode As
    If Len(Trim$(PINCode)) = 0 Then PINCode = ""
    Dim inData As String
    inData = BinFileToHexStr(BinFileName)
+   ' An unreadable file gives "", and nothing is written over what the card holds.
+   If inData = "" Then Exit Function
    If WriteSignFile(inData, PINCode) = 0 Then
       WriteBinFileInCard = False
    Else

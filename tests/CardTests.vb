@@ -36,6 +36,16 @@ Public Class CardTests
     End Sub
 
     <Xunit.Fact>
+    Public Sub WriteCard_MissingPicture_FailsAndKeepsWhatTheCardHolds()
+        Dim pic = Picture("seal.gif", 600)
+        Dim back = System.IO.Path.Combine(Dir, "back.gif")
+        Xunit.Assert.Equal("0 True", Card("/writecard", pic, "1234"))
+        Xunit.Assert.Equal("1 False", Card("/writecard", System.IO.Path.Combine(Dir, "none.gif"), "1234"))
+        Xunit.Assert.Equal("0 True", Card("/readcard", back, "1234"))
+        Xunit.Assert.Equal(System.IO.File.ReadAllBytes(pic), System.IO.File.ReadAllBytes(back))
+    End Sub
+
+    <Xunit.Fact>
     Public Sub ReadCard_PinOfSpaces_FailsAndLeavesTheFile()
         Xunit.Assert.Equal("0 True", Card("/writecard", Picture("seal.gif", 600), "1234"))
         Dim target = Picture("target.gif", 3)

@@ -106,6 +106,8 @@ Public Class PubFuncTests
         Xunit.Assert.Equal(Cert, PubFunc.GetSignCert("UnitA\" & Name, FromUserStore:=True, ReadFromRegGroup:=True))
         Xunit.Assert.Equal("", PubFunc.GetSignCert("UnitB\" & Name, FromUserStore:=True, ReadFromRegGroup:=True))
         Xunit.Assert.Equal("", PubFunc.GetSignCert(Name, FromUserStore:=True, ReadFromRegGroup:=True))
+        Dim Deep As String = AddCert("My", "UnitA\\\\Sub", "Deep" & Name) ' Mono's argument split, then openssl, each read \\ as \
+        Xunit.Assert.Equal(Deep, PubFunc.GetSignCert("UnitA\Sub\Deep" & Name, FromUserStore:=True, ReadFromRegGroup:=True))
     End Sub
 
     <Xunit.Fact>

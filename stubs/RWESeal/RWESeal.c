@@ -20,9 +20,10 @@ static const char *card_path(void)
     return path;
 }
 
+/* Creates the sign file, or keeps the one the card holds. */
 int64_t CreateSignFile(void)
 {
-    FILE *f = fopen(card_path(), "wb");
+    FILE *f = fopen(card_path(), "ab");
     if (!f)
         return 0;
     return fclose(f) == 0;
