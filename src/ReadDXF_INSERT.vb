@@ -24,8 +24,8 @@ Module ReadDXF_INSERT
 
     ''' <summary>
     ''' Defaults for codes the source omits: no block name, zero position and angles, unit scale, no
-    ''' attributes following, one row and one column. This runs before every record because the structure is module-level and would
-    ''' otherwise carry values over.
+    ''' attributes following, one row and one column. This runs before every record because the
+    ''' structure is module-level and would otherwise carry values over.
     ''' </summary>
     Private Sub InitINSERT()
         A_INSERT.P2 = ""

@@ -99,8 +99,8 @@ Module ReadDXF_OLE2FRAME
         WriteDXFCodes(dHandle, "430", A_Public.P430)
         WriteDXFCodes(dHandle, "440", A_Public.P440)
 
-        ' The corners are written grouped by axis (10, 11, 20, 21, 30, 31), not point by point.
-        ' This fixed order does not depend on the source.
+        ' Version and name first, then the corners grouped by axis (10, 11, 20, 21, 30, 31), not
+        ' point by point, then the data. This fixed order does not depend on the source.
         WriteDXFCodes(dHandle, "70", A_OLE2FRAME.P70)
         WriteDXFCodes(dHandle, "3", A_OLE2FRAME.P3)
         WriteDXFCodes(dHandle, "10", A_OLE2FRAME.P10)
