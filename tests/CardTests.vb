@@ -1,4 +1,4 @@
-' J7: a seal picture kept on the smart card (the stand-in stubs/RWESeal, a file) and read back, through the start.
+' A seal picture kept on the smart card (the stand-in stubs/RWESeal, a file) and read back, through the start.
 Public Class CardTests
     Implements IDisposable
 

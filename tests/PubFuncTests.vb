@@ -1,4 +1,4 @@
-' Tests of PubFunc (J6, J8): the signer's certificate from Mono's stores, and from the start with /card (certificates made at run time with openssl,
+' Tests of PubFunc: the signer's certificate from Mono's stores, and from the start with /card (certificates made at run time with openssl,
 ' keys imported with certmgr), UserCode/UserDeCode and MD5Str. Each test puts back the certificates and registry values it changed.
 Public Class PubFuncTests
     Implements IDisposable

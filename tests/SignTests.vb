@@ -1,4 +1,4 @@
-' J1-J5 through the start, on DXF drawings written by hand: sign, replace and refuse, delete all,
+' Signing through the start, on DXF drawings written by hand: sign, replace and refuse, delete all,
 ' mark changed drawings' signatures invalid, and report bad input.
 Public Class SignTests
     Implements IDisposable
