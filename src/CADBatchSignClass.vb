@@ -57,7 +57,7 @@ Partial Module CADBatchSignClass
         Call Init()
 
         AddBatchSign = "01"
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim BlockSignCount As Integer = Len(Replace(SignInput, ",", Space(2), , , vbBinaryCompare)) - Len(SignInput)  '获取逗号个数
         Dim BlockIntkCount As Integer = Len(Replace(SignInput, ";", Space(2), , , vbBinaryCompare)) - Len(SignInput)  '获取分号个数
         If BlockSignCount <> 5 * (1 + BlockIntkCount) Then
@@ -152,7 +152,7 @@ SaveNow:
         Result &= vbCrLf & AppErrMsg
 
         AddBatchSign = "00" : GoTo Err_Hand
-Err_Renamed:
+Err_Process:
         AddBatchSign = "01"
         AppErrMsg = System.Reflection.MethodBase.GetCurrentMethod.Name & ":" & Err.Number.ToString & Err.Description
         Result &= vbCrLf & AppErrMsg
@@ -237,7 +237,7 @@ Err_Hand:
     ''' </summary>
     ''' <returns>找到图框返回True</returns>
     Private Function GetTuKuangType() As Boolean
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim tkName() As String = {"zwgcsjtb", "ywgcsjtb", "zwjgttb"}
         Dim tkNumber() As String = {"100", "101", "102", "103", "104", "105", "106", "107", "108", "109"}
         Dim tr As Transaction = db.TransactionManager.StartTransaction()
@@ -272,7 +272,7 @@ Err_Hand:
         Next
         GetTuKuangType = TuKuangType.Length > 0
         GoTo Err_Hand
-Err_Renamed:
+Err_Process:
         GetTuKuangType = False
         AppErrMsg = System.Reflection.MethodBase.GetCurrentMethod.Name & ":" & Err.Number.ToString & Err.Description
 Err_Hand:
@@ -294,7 +294,7 @@ Err_Hand:
 
     Private Sub UnlockActiveLayer()
 
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim tr As Transaction = db.TransactionManager.StartTransaction()
         Dim pCurLayer As LayerTableRecord = tr.GetObject(db.Clayer, OpenMode.ForRead)
         If pCurLayer.IsLocked Then
@@ -302,14 +302,14 @@ Err_Hand:
             pCurLayer.IsLocked = False
             tr.Commit()
         End If
-Err_Renamed:
+Err_Process:
 Err_Hand:
         If tr IsNot Nothing Then tr.Dispose()
     End Sub
 
     Private Function GetSignListHandle(ByVal AppName As String) As String()
         Dim SignListString() As String
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim tr As Transaction = db.TransactionManager.StartTransaction()
         Dim lays As DBDictionary = tr.GetObject(db.LayoutDictionaryId, OpenMode.ForRead, False, True)
         Dim dbe As DBDictionaryEntry
@@ -336,14 +336,14 @@ Err_Hand:
         End If
         KWCData.Dispose()
         GoTo Err_Hand
-Err_Renamed:
+Err_Process:
         GetSignListHandle = Nothing
 Err_Hand:
         If tr IsNot Nothing Then tr.Dispose()
     End Function
 
     Private Sub EnableAllSign()
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim ImgHandle() As String
         ImgHandle = GetSignListHandle(All_OBJECTS_SIGNPIC)
         If ImgHandle Is Nothing Then Exit Sub
@@ -376,12 +376,12 @@ Err_Hand:
 
         Next
         Exit Sub
-Err_Renamed:
+Err_Process:
         AppErrMsg = System.Reflection.MethodBase.GetCurrentMethod.Name & ":" & Err.Number.ToString & Err.Description
     End Sub
 
     Private Sub DisableAllSign()
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim ImgHandle() As String
         ImgHandle = GetSignListHandle(All_OBJECTS_SIGNPIC)
         If ImgHandle Is Nothing Then Exit Sub
@@ -399,28 +399,28 @@ Err_Renamed:
             End If
         Next
         Exit Sub
-Err_Renamed:
+Err_Process:
         AppErrMsg = System.Reflection.MethodBase.GetCurrentMethod.Name & ":" & Err.Number.ToString & Err.Description
     End Sub
 
     Private Sub SetSignValid(ByVal image As RasterImage)
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim GifImgName As String = PubFunc.GetTempPicFileStr()
         Dim GifImgFile As String = IO.Path.GetTempPath & GifImgName & ".gif"
         On Error Resume Next '不记录未标志为无效的签名文件
         If File.Exists(GifImgFile) Then File.Delete(GifImgFile)
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         GetBinUnValidPicFileFromHexStr(GifImgFile)
         Dim ImgHandleString As String = AddNewImage(GifImgName, GifImgFile, image.Orientation)
 
         SetSignData(image.Name, "16", "", ImgHandleString, "4", "", "Sigpyccad0")       '第四个值为临时存储有效GIF名称，第五个存储无效的GIF句柄，因为内存内的签名图片信息不能改变，故在每次的数据中记录前一个有效签名的临时文件名称
         Exit Sub
-Err_Renamed:
+Err_Process:
         AppErrMsg = System.Reflection.MethodBase.GetCurrentMethod.Name & ":" & Err.Number.ToString & Err.Description
     End Sub
 
     Private Function ExistCheckValidSign() As Boolean
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim ImgHandle() As String
         ImgHandle = GetSignListHandle(All_OBJECTS_SIGNPIC)
         If ImgHandle Is Nothing Then Return False
@@ -443,14 +443,14 @@ Err_Renamed:
         If ExistsValidSign Then GoTo Err_Hand
 
         ExistCheckValidSign = False
-Err_Renamed:
+Err_Process:
         ExistCheckValidSign = False
 Err_Hand:
         If tr IsNot Nothing Then tr.Dispose()
     End Function
 
     Private Function GetSignImage(ByVal imgHandle As String) As RasterImage
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim tr As Transaction = db.TransactionManager.StartTransaction()
         Dim SignHandle As New Handle(Convert.ToInt64(imgHandle, 16))
         Dim acadObjIdSign As ObjectId = db.GetObjectId(False, SignHandle, 0)
@@ -461,7 +461,7 @@ Err_Hand:
             GetSignImage = Nothing
         End If
         GoTo Err_Hand
-Err_Renamed:
+Err_Process:
         GetSignImage = Nothing
         AppErrMsg = System.Reflection.MethodBase.GetCurrentMethod.Name & ":" & Err.Number.ToString & Err.Description
 Err_Hand:
@@ -470,7 +470,7 @@ Err_Hand:
 
     Private Function GetSignData(ByVal imgName As String, ParamArray itemIndex() As Integer) As String()
         '按座序获取数值
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim SignData() As String = Nothing
         Dim ItemString() As String
         If itemIndex.Length = 0 Then
@@ -507,14 +507,14 @@ Err_Hand:
         GetSignData = SignData
         If tr IsNot Nothing Then tr.Dispose()
         Exit Function
-Err_Renamed:
+Err_Process:
         GetSignData = Nothing
 Err_Hand:
         If tr IsNot Nothing Then tr.Dispose()
     End Function
 
     Private Sub SetSignData(ByVal imgName As String, ParamArray DataItem() As String)
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         If (UBound(DataItem) + 1) Mod 3 <> 0 Then GoTo Err_Hand
         Dim DataLength As Integer = (UBound(DataItem) + 1) \ 3
 
@@ -564,7 +564,7 @@ Err_Hand:
             End If
         End If
         GoTo Err_Hand
-Err_Renamed:
+Err_Process:
         AppErrMsg = System.Reflection.MethodBase.GetCurrentMethod.Name & ":" & Err.Number.ToString & Err.Description
 Err_Hand:
         If tr IsNot Nothing Then tr.Dispose()
@@ -579,7 +579,7 @@ Err_Hand:
     End Function
 
     Private Function DataItemInUpdateList(ByVal XCount As Integer, ByVal PreValue As String, ByVal DataItem() As String) As Integer
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim achItemNumber As Integer  '最多同时设置10个签名，第几个签名图标
         Dim SaveIndex As Integer
         achItemNumber = (UBound(DataItem) + 1) \ 3           '保证数组共有3个整数倍，否则就出错
@@ -595,23 +595,23 @@ Err_Hand:
                 End If
             End If
         Next
-Err_Renamed:
+Err_Process:
         DataItemInUpdateList = -1
     End Function
 
     Private Function DataIndexInRange(ByVal iCount As Integer, ByVal IndexValue() As Integer) As Integer
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         For i As Integer = 0 To UBound(IndexValue)
             If iCount = IndexValue(i) Then
                 Return i
             End If
         Next
-Err_Renamed:
+Err_Process:
         DataIndexInRange = -1
     End Function
 
     Private Sub DeleteAllLine()
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim ImgHandle() As String
         ImgHandle = GetSignListHandle(All_OBJECTS_SIGNPIC)
         If ImgHandle Is Nothing Then Exit Sub
@@ -629,14 +629,14 @@ Err_Renamed:
             End If
         Next
         Exit Sub
-Err_Renamed:
+Err_Process:
         AppErrMsg = System.Reflection.MethodBase.GetCurrentMethod.Name & ":" & Err.Number.ToString & Err.Description
     End Sub
 
     Private Sub DeleteSignByFlag(ByVal InFlag As Integer)
         'InFlag 1 删除所有图框内和图框外所有的签名
         'InFlag 2 删除所有图框内的有效签名
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim ImgHandle() As String
         ImgHandle = GetSignListHandle(All_OBJECTS_SIGNPIC)
         If ImgHandle Is Nothing Then Exit Sub
@@ -679,13 +679,13 @@ Err_Renamed:
         SetSignListHandle(All_OBJECTS_SIGNPIC, NewImgHandle)
         Call ResetSignDate(NewImgHandle)
         Exit Sub
-Err_Renamed:
+Err_Process:
         AppErrMsg = System.Reflection.MethodBase.GetCurrentMethod.Name & ":" & Err.Number.ToString & Err.Description
     End Sub
 
     Private Sub DeleteSignByPosition(ByVal InSignPosition As String)
         '清除指定位置的签章
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim SplitList() As String
         SplitList = Split(InSignPosition, ";")
         If SplitList.Length <> 2 Then Exit Sub              '唯一值只传两个参数
@@ -747,13 +747,13 @@ Err_Renamed:
         SetSignListHandle(All_OBJECTS_SIGNPIC, NewImgHandle)
         Call ResetSignDate(NewImgHandle)
         Exit Sub
-Err_Renamed:
+Err_Process:
         AppErrMsg = System.Reflection.MethodBase.GetCurrentMethod.Name & ":" & Err.Number.ToString & Err.Description
     End Sub
 
     Private Function ExistsSignByPosition(ByVal InSignPosition As String) As Boolean
         '检查指定位置是否已有签章
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim SplitList() As String
         SplitList = Split(InSignPosition, ";")
         If SplitList.Length <> 2 Then Exit Function              '唯一值只传两个参数
@@ -788,13 +788,13 @@ Err_Renamed:
                 End If
             End If
         Next
-Err_Renamed:
+Err_Process:
         Return False
     End Function
 
     Private Sub ResetSignDate(ByVal imgHandleList() As String)
         Dim SignDateXdata() As String
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         '重置签名日期对象
         Dim SignDateList() As String  '存储签名日期性息SignDateList ，第一个为图片句柄，第二个为日期句柄
         Dim NewSignDateXdata() As String
@@ -827,26 +827,26 @@ Err_Renamed:
         Next
         SetSignListHandle("BRAVETIXSignDate", NewSignDateXdata)
         Exit Sub
-Err_Renamed:
+Err_Process:
         AppErrMsg = System.Reflection.MethodBase.GetCurrentMethod.Name & ":" & Err.Number.ToString & Err.Description
     End Sub
 
     '测试是否属于数组中的数据
     Private Function ItemInArray(ByVal item As String, ByVal ItemList() As String) As Boolean
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         If ItemList Is Nothing Then Return False
         If ItemList.Length <= 0 Then Return False
         For i As Integer = 0 To ItemList.Length - 1
             If ItemList(i) = item Then Return True
         Next
         Return False
-Err_Renamed:
+Err_Process:
         ItemInArray = False
         AppErrMsg = System.Reflection.MethodBase.GetCurrentMethod.Name & ":" & Err.Number.ToString & Err.Description
     End Function
 
     Private Sub DeleteImgRef(ByVal imgName As String)
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim tr As Transaction = db.TransactionManager.StartTransaction()
         Dim rasterDictId As ObjectId = RasterImageDef.GetImageDictionary(db)
         Dim rasterDict As DBDictionary = tr.GetObject(rasterDictId, OpenMode.ForRead)
@@ -857,14 +857,14 @@ Err_Renamed:
             tr.Commit()
         End If
         GoTo Err_Hand
-Err_Renamed:
+Err_Process:
         AppErrMsg = System.Reflection.MethodBase.GetCurrentMethod.Name & ":" & Err.Number.ToString & Err.Description
 Err_Hand:
         If tr IsNot Nothing Then tr.Dispose()
     End Sub
 
     Private Sub DeleteEntity(ByVal entHandle As String)
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim tr As Transaction = db.TransactionManager.StartTransaction()
         Dim SignHandle As New Handle(Convert.ToInt64(entHandle, 16))
         Dim acadObjIdSign As ObjectId = db.GetObjectId(False, SignHandle, 0)
@@ -873,14 +873,14 @@ Err_Hand:
             acadObjDBObjSign.Erase()       '直接删除对象       
         End If
         tr.Commit()
-Err_Renamed:
+Err_Process:
 Err_Hand:
         If tr IsNot Nothing Then tr.Dispose()
     End Sub
 
     Private Sub SetImageVisible(ByVal entHandle As String, ByVal DisplayOrNot As Boolean)
         '控制是否显示
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim tr As Transaction = db.TransactionManager.StartTransaction()
         Dim SignHandle As New Handle(Convert.ToInt64(entHandle, 16))
         Dim acadObjIdSign As ObjectId = db.GetObjectId(False, SignHandle, 0)
@@ -890,14 +890,14 @@ Err_Hand:
         End If
         tr.Commit()
         GoTo Err_Hand
-Err_Renamed:
+Err_Process:
         AppErrMsg = System.Reflection.MethodBase.GetCurrentMethod.Name & ":" & Err.Number.ToString & Err.Description
 Err_Hand:
         If tr IsNot Nothing Then tr.Dispose()
     End Sub
 
     Private Function GetMD5Value() As String
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim picTempDXFName As String
         Dim picTempDXF As String
         Dim picTempDXFFormat As String
@@ -908,27 +908,27 @@ Err_Hand:
 
         On Error Resume Next '不记录未标志为无效的签名文件
         If File.Exists(picTempDXF) Then File.Delete(picTempDXF)
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         db.DxfOut(picTempDXF, 16, DwgVersion.AC1800)
 
         CopyDxfFile(picTempDXF, picTempDXFFormat)
         On Error Resume Next '不记录未标志为无效的签名文件
         If File.Exists(picTempDXF) Then File.Delete(picTempDXF)
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         picMD5 = New MD5.MD5ClassClass
         GetMD5Value = picMD5.MD5File("Open FileStr For Binary As iFileHandle", picTempDXFFormat)
         picMD5 = Nothing
         On Error Resume Next '不记录未标志为无效的签名文件
         If File.Exists(picTempDXFFormat) Then File.Delete(picTempDXFFormat)
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Exit Function
-Err_Renamed:
+Err_Process:
         GetMD5Value = ""
         AppErrMsg = System.Reflection.MethodBase.GetCurrentMethod.Name & ":" & Err.Number.ToString & Err.Description
     End Function
 
     Private Function AddNewImage(ByVal imgName As String, ByVal imgFile As String, ByVal imgPosition As Autodesk.AutoCAD.Geometry.CoordinateSystem3d) As String
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim acBlkTbl As BlockTable ' blockTable
         Dim acBlkTblRec As BlockTableRecord
         Dim imgDef As RasterImageDef
@@ -970,7 +970,7 @@ Err_Renamed:
         AddNewImage = Hex(imgEnt.Handle.Value)
         imgEnt.Dispose()
         GoTo Err_Hand
-Err_Renamed:
+Err_Process:
         If imgDef IsNot Nothing Then imgDef.Erase()
         AddNewImage = ""
         AppErrMsg = System.Reflection.MethodBase.GetCurrentMethod.Name & ":" & Err.Number.ToString & Err.Description
@@ -982,7 +982,7 @@ Err_Hand:
 
     Private Sub SetImageFrame(ByVal Flag As Integer)
         'Flag=1 显示tif图片内容边框    Flag<>1 不显示边框
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim imgVarsName As String
         Dim rv As RasterVariables
         Dim DBDic As DBDictionary
@@ -1007,7 +1007,7 @@ Err_Hand:
         rv.Dispose()
         tr.Commit()
         GoTo Err_Hand
-Err_Renamed:
+Err_Process:
         AppErrMsg = System.Reflection.MethodBase.GetCurrentMethod.Name & ":" & Err.Number.ToString & Err.Description
 Err_Hand:
         If tr IsNot Nothing Then tr.Dispose()
@@ -1021,7 +1021,7 @@ Err_Hand:
         Dim SignY2 As Double
         Dim SignX3 As Double
         Dim SignY3 As Double
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim sg As String = PubFunc.GetTempPicFileStr()
         Dim TempKWC As String = IO.Path.GetTempPath & sg & ".gif"
         File.Copy(SignPicture, TempKWC, True)
@@ -1072,14 +1072,14 @@ Err_Hand:
         End If
 
         Return "签名成功"
-Err_Renamed:
+Err_Process:
         AddNewSign = "未知错误"
         AppErrMsg = System.Reflection.MethodBase.GetCurrentMethod.Name & ":" & Err.Number.ToString & Err.Description
     End Function
 
     '增加签名日期
     Private Function SetSignDate(ByVal SignDate As String, ByVal x As Double, ByVal y As Double, ByVal SignHandle As String, ByVal BlockIndex As Integer) As Boolean
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         If Trim(SignDate) = "" Then Return True
         '图框大小差2.5倍关系 
         Dim TextSystem As Double = 2.5 * BiLiX(BlockIndex)
@@ -1120,13 +1120,13 @@ Err_Renamed:
         End Select
         If TextHandleString <> "" Then AddLayoutXdata("BRAVETIXSignDate", SignHandle & ";" & TextHandleString)
         Return True
-Err_Renamed:
+Err_Process:
         SetSignDate = False
         AppErrMsg = System.Reflection.MethodBase.GetCurrentMethod.Name & ":" & Err.Number.ToString & Err.Description
     End Function
 
     Private Function AddOneTextObject(ByVal TextValue As String, ByVal StyleID As ObjectId, ByVal TextHeight As Double, ByVal x As Double, ByVal y As Double) As String
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim tr As Transaction = db.TransactionManager.StartTransaction()
         Dim DBHandle As DBText = New DBText
         DBHandle.TextString = TextValue
@@ -1156,7 +1156,7 @@ Err_Renamed:
         DBHandle.Dispose()
         tr.Commit()
         GoTo Err_Hand
-Err_Renamed:
+Err_Process:
         AddOneTextObject = ""
         AppErrMsg = System.Reflection.MethodBase.GetCurrentMethod.Name & ":" & Err.Number.ToString & Err.Description
 Err_Hand:
@@ -1164,7 +1164,7 @@ Err_Hand:
     End Function
 
     Private Function GetOrAddHZStyle(ByVal StyleName As String) As ObjectId
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim tstr As TextStyleTableRecord
 
         Dim tr As Transaction = db.TransactionManager.StartTransaction()
@@ -1196,7 +1196,7 @@ Err_Hand:
         tr.Commit()
         GetOrAddHZStyle = DirectCast(tstr, DBObject).ObjectId
         GoTo Err_Hand
-Err_Renamed:
+Err_Process:
         GetOrAddHZStyle = Nothing
 Err_Hand:
         If tst IsNot Nothing Then tst.Dispose()
@@ -1218,7 +1218,7 @@ ErrHand:
     End Function
 
     Private Function GetSignPosition(ByVal BlockIndex As Integer, ByVal SignPosition As String, ByVal SignLianhePosition As String, ByRef x1 As Double, ByRef y1 As Double, ByRef x2 As Double, ByRef y2 As Double, ByRef x3 As Double, ByRef y3 As Double) As Boolean
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim PositionSplit() As String
         PositionSplit = Split(SignPosition, ";")
         If PositionSplit.Length <> 2 Then Return False
@@ -1445,12 +1445,12 @@ ErrHand:
             x1 = (x1 + x2) / 2
         End If
         Return True
-Err_Renamed:
+Err_Process:
         Return False
     End Function
 
     Private Function SetSignXData(ByVal DictName As String, ByVal imgFilename As String, ByVal imgHandle As String, ByVal SignFlag As String, ByVal SignPosition As String) As Boolean
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim JBYTEArry() As Byte   '位图的字节数组
         Dim fs As FileStream = System.IO.File.OpenRead(imgFilename) '开始读入图片文件 
         ReDim JBYTEArry(fs.Length() - 1)
@@ -1548,7 +1548,7 @@ Err_Renamed:
         tr.Commit()
         SetSignXData = True
         GoTo Err_Hand
-Err_Renamed:
+Err_Process:
         SetSignXData = False
         AppErrMsg = System.Reflection.MethodBase.GetCurrentMethod.Name & ":" & Err.Number.ToString & Err.Description
 Err_Hand:
@@ -1556,7 +1556,7 @@ Err_Hand:
     End Function
 
     Private Sub AddLayoutXdata(ByVal AppName As String, ByVal Value As String)
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim tr As Transaction = db.TransactionManager.StartTransaction()
         Dim lays As DBDictionary = tr.GetObject(db.LayoutDictionaryId, OpenMode.ForRead, False, True)
 
@@ -1586,13 +1586,13 @@ Err_Hand:
         CType(lay, DBObject).XData = KWCData
         KWCData.Dispose()
         tr.Commit()
-Err_Renamed:
+Err_Process:
 Err_Hand:
         If tr IsNot Nothing Then tr.Dispose()
     End Sub
 
     Private Sub SetSignListHandle(ByVal AppName As String, ByVal HandleList() As String)
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim tr As Transaction = db.TransactionManager.StartTransaction()
         Dim lays As DBDictionary = tr.GetObject(db.LayoutDictionaryId, OpenMode.ForRead, False, True)
         Dim dbe As DBDictionaryEntry
@@ -1613,7 +1613,7 @@ Err_Hand:
         ImgXdata.Dispose()
         tr.Commit()
         GoTo Err_Hand
-Err_Renamed:
+Err_Process:
         AppErrMsg = System.Reflection.MethodBase.GetCurrentMethod.Name & ":" & Err.Number.ToString & Err.Description
 Err_Hand:
         If tr IsNot Nothing Then tr.Dispose()
@@ -1673,7 +1673,7 @@ Err_Hand:
     End Function
 
     Private Function GetDWGRevision() As String
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim acBlkTbl As BlockTable
         Dim blkRef As BlockReference
         Dim acBlkTblRec As BlockTableRecord
@@ -1709,7 +1709,7 @@ Err_Hand:
             If FoundRevision Then Exit For
         Next
         GoTo Err_Hand
-Err_Renamed:
+Err_Process:
         Revision = ""
 Err_Hand:
         If blkRef IsNot Nothing Then blkRef.Dispose()
@@ -1720,12 +1720,12 @@ Err_Hand:
     End Function
 
     Private Function BlockNameIsRight(ByVal DWGBlockName As String) As Boolean
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         If UCase(Left(DWGBlockName, 3)) = "A0S" Or UCase(Left(DWGBlockName, 3)) = "A1S" Or UCase(Left(DWGBlockName, 3)) = "A2S" Or UCase(Left(DWGBlockName, 3)) = "A3S" Or UCase(Left(DWGBlockName, 3)) = "A4S" Or UCase(Left(DWGBlockName, 3)) = "A0E" Or UCase(Left(DWGBlockName, 3)) = "A1E" Or UCase(Left(DWGBlockName, 3)) = "A2E" Or UCase(Left(DWGBlockName, 3)) = "A3E" Or UCase(Left(DWGBlockName, 3)) = "A4E" Then
             Return True
         End If
         Return False
-Err_Renamed:
+Err_Process:
         Return False
     End Function
 
@@ -1756,7 +1756,7 @@ Err_Renamed:
         Dim sr As New StreamReader(SouDxfFile, Encoding.Default)
         sw = New StreamWriter(DesDxfFile, False, Encoding.Default)
         ReDim DxfCodes(1)
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         DxfCodes(0) = ReadDXF_Public.ReadDXFCodes(sr, 0)
         DxfCodes(1) = ReadDXF_Public.ReadDXFCodes(sr, 1)
         Do While Not DxfCodes(1) = "EOF" And Not sr.EndOfStream
@@ -1845,7 +1845,7 @@ Err_Renamed:
             DxfCodes(0) = ReadDXF_Public.ReadDXFCodes(sr, 0)
             DxfCodes(1) = ReadDXF_Public.ReadDXFCodes(sr, 1)
         Loop
-Err_Renamed:
+Err_Process:
         On Error Resume Next
         sr.Close()
         sr.Dispose()
@@ -1909,7 +1909,7 @@ Err_Renamed:
 
 #Region "    从二进制代码获取图片    "
     Private Function GetBinUnValidPicFileFromHexStr(ByVal BinFileName As String) As Boolean
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim bit() As Byte
         Dim ReadLen As Long
         ReadLen = 0
@@ -1927,14 +1927,14 @@ Err_Renamed:
             Return True
         End If
         Exit Function
-Err_Renamed:
+Err_Process:
         Return False
     End Function
 #End Region
 
 #Region "    获取指定句柄的对象文字内容   "
     Public Function GetMText(ByVal acadHandle As String) As String
-        On Error GoTo Err_Renamed
+        On Error GoTo Err_Process
         Dim tr As Transaction = db.TransactionManager.StartTransaction()
         Dim MTextHandle As New Handle(Convert.ToInt64(acadHandle, 16))
         Dim MTextObjId As ObjectId = db.GetObjectId(False, MTextHandle, 0)
@@ -1945,7 +1945,7 @@ Err_Renamed:
             GetMText = ""
         End If
         GoTo Err_Hand
-Err_Renamed:
+Err_Process:
         GetMText = ""
 Err_Hand:
         If tr IsNot Nothing Then tr.Dispose()

@@ -4,7 +4,7 @@ Module PubFunc
 
     Const BRAVETIXSignatureStr As String = "Sigpyccad"
     Function GetTempPicFileStr() As String
-        On Error GoTo Err_Ptocess
+        On Error GoTo Err_Process
 
         Dim UniqueNumber As Single
 
@@ -15,7 +15,7 @@ Module PubFunc
         GetTempPicFileStr = GetTempPicFileStr & UniqueNumber.ToString
 
 
-Err_Ptocess:
+Err_Process:
 
     End Function
 
