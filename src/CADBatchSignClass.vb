@@ -58,12 +58,12 @@ Partial Module CADBatchSignClass
 
         AddBatchSign = "01"
         On Error GoTo Err_Process
-        Dim BlockSignCount As Integer = Len(Replace(SignInput, ",", Space(2), , , vbBinaryCompare)) - Len(SignInput)  '获取逗号个数
-        Dim BlockIntkCount As Integer = Len(Replace(SignInput, ";", Space(2), , , vbBinaryCompare)) - Len(SignInput)  '获取分号个数
-        If BlockSignCount <> 5 * (1 + BlockIntkCount) Then
+        Dim CommaCount As Integer = Len(Replace(SignInput, ",", Space(2), , , vbBinaryCompare)) - Len(SignInput)  '获取逗号个数
+        Dim SemicolonCount As Integer = Len(Replace(SignInput, ";", Space(2), , , vbBinaryCompare)) - Len(SignInput)  '获取分号个数
+        If CommaCount <> 5 * (1 + SemicolonCount) Then
             AddBatchSign = "03" : GoTo Err_Hand
         End If
-        Dim SignBlcokCount As Integer = BlockIntkCount + 1
+        Dim SignCount As Integer = SemicolonCount + 1
 
         Dim fm As New FormProgress
         fm.Show()
@@ -99,7 +99,7 @@ Partial Module CADBatchSignClass
         Dim SignList() As String = Split(SignInput, ";")
         Result = ""
 
-        For i As Integer = 1 To SignBlcokCount   '第一个参数：签章位置s， 第二个参数：操作标志s，第三个参数：签名文件，第四个参数：签名时间字符串，第五个参数：合和签名位置s
+        For i As Integer = 1 To SignCount   '第一个参数：签章位置s， 第二个参数：操作标志s，第三个参数：签名文件，第四个参数：签名时间字符串，第五个参数：合和签名位置s
             Dim SplitList() As String = Split(SignList(i - 1), ",")
             Dim SignNewPosition As String = ""
 
@@ -115,10 +115,10 @@ Partial Module CADBatchSignClass
 
             If SignDeleteFlag = 3 Then
                 If ExistsSignByPosition(SignNewPosition) Then AddBatchSign = "08" : Result = "该位置已经存在签名" : GoTo Err_Hand
-                GoTo GotoLabel
+                GoTo AddSigns
             End If
             Call DeleteSignByPosition(SignNewPosition)
-GotoLabel:
+AddSigns:
             For BlockIndex As Integer = 0 To TuKuangType.Length - 1 '增加新的签名
                 Dim ErrInfor As String
                 If TuKuangType.Length > 1 Then
@@ -1128,32 +1128,32 @@ Err_Process:
     Private Function AddOneTextObject(ByVal TextValue As String, ByVal StyleID As ObjectId, ByVal TextHeight As Double, ByVal x As Double, ByVal y As Double) As String
         On Error GoTo Err_Process
         Dim tr As Transaction = db.TransactionManager.StartTransaction()
-        Dim DBHandle As DBText = New DBText
-        DBHandle.TextString = TextValue
-        DBHandle.Position = New Point3d(x, y, 0)
-        DBHandle.Height = TextHeight
-        DBHandle.WidthFactor = 0.65  '设置长宽比
-        DBHandle.HorizontalMode = TextHorizontalMode.TextLeft '单行文字可以使用.HorizontalMode = TextHorizontalMode.TextLeft   
-        DBHandle.VerticalMode = TextVerticalMode.TextVerticalMid          '单行型文字可以用AlignmentPoint属性调整位置
-        DBHandle.AlignmentPoint = New Point3d(x, y, 0)
+        Dim TextObject As DBText = New DBText
+        TextObject.TextString = TextValue
+        TextObject.Position = New Point3d(x, y, 0)
+        TextObject.Height = TextHeight
+        TextObject.WidthFactor = 0.65  '设置长宽比
+        TextObject.HorizontalMode = TextHorizontalMode.TextLeft '单行文字可以使用.HorizontalMode = TextHorizontalMode.TextLeft   
+        TextObject.VerticalMode = TextVerticalMode.TextVerticalMid          '单行型文字可以用AlignmentPoint属性调整位置
+        TextObject.AlignmentPoint = New Point3d(x, y, 0)
 
         If StyleID <> Nothing Then
-            DBHandle.TextStyleId = StyleID
+            TextObject.TextStyleId = StyleID
         End If
 
         Dim acBlkTbl As BlockTable ' blockTable
         acBlkTbl = tr.GetObject(db.BlockTableId, OpenMode.ForRead)
         Dim acBlkTblRec As BlockTableRecord
         acBlkTblRec = tr.GetObject(acBlkTbl(BlockTableRecord.ModelSpace), OpenMode.ForWrite)
-        acBlkTblRec.AppendEntity(DBHandle)
+        acBlkTblRec.AppendEntity(TextObject)
 
         If acBlkTblRec IsNot Nothing Then acBlkTblRec.Dispose()
         If acBlkTbl IsNot Nothing Then acBlkTbl.Dispose()
 
-        tr.AddNewlyCreatedDBObject(DBHandle, True)
-        AddOneTextObject = Hex(DBHandle.Handle.Value)
+        tr.AddNewlyCreatedDBObject(TextObject, True)
+        AddOneTextObject = Hex(TextObject.Handle.Value)
 
-        DBHandle.Dispose()
+        TextObject.Dispose()
         tr.Commit()
         GoTo Err_Hand
 Err_Process:

@@ -58,13 +58,13 @@ Err_Process:
 
     Private Function GetCertInfo(ByVal StoreLocation As CAPICOM.CAPICOM_STORE_LOCATION, ByVal CertSubject As String, ByVal SmartCardType As String, ByVal ReadFromRegGroup As Boolean) As CAPICOM.Certificate
         Dim objCert As CAPICOM.Certificate
-        Dim objCertForSearch As String
+        Dim NameForSearch As String
         Dim objCertCol As CAPICOM.Certificates
         Dim objCertTmp As CAPICOM.Certificate
-        Dim objOneCert As Object
+        Dim SubjectParts As Object
         Dim objStore As New CAPICOM.Store
         Dim i As Integer
-        Dim CertSubject1 As String
+        Dim CertUnit As String
         Dim StoreName As String
         Dim RegGroup As String
 
@@ -76,23 +76,23 @@ Err_Process:
             RegGroup = ""
         End If
         If Trim(RegGroup) = "" Then
-            objCertForSearch = CertSubject
+            NameForSearch = CertSubject
         ElseIf Trim(RegGroup) = "1" Then
-            objOneCert = Split(CertSubject, "\")
-            If UBound(objOneCert) < 1 Then GoTo Exit_Process
+            SubjectParts = Split(CertSubject, "\")
+            If UBound(SubjectParts) < 1 Then GoTo Exit_Process
 
-            If UBound(objOneCert) > 1 Then
-                CertSubject1 = ""
-                For i = 0 To UBound(objOneCert) - 1
-                    CertSubject1 = CertSubject1 & IIf(i = 0, "", "\") & objOneCert(i)
+            If UBound(SubjectParts) > 1 Then
+                CertUnit = ""
+                For i = 0 To UBound(SubjectParts) - 1
+                    CertUnit = CertUnit & IIf(i = 0, "", "\") & SubjectParts(i)
                 Next
-                objCertForSearch = objOneCert(UBound(objOneCert))
+                NameForSearch = SubjectParts(UBound(SubjectParts))
             Else
-                CertSubject1 = objOneCert(0)
-                objCertForSearch = objOneCert(1)
+                CertUnit = SubjectParts(0)
+                NameForSearch = SubjectParts(1)
             End If
         Else
-            objCertForSearch = CertSubject
+            NameForSearch = CertSubject
         End If
 
         objCert = New CAPICOM.Certificate
@@ -104,7 +104,7 @@ Err_Process:
         objCertCol = objStore.Certificates
 
         If CertSubject <> "" Then
-            objCertCol = objCertCol.Find(CAPICOM.CAPICOM_CERTIFICATE_FIND_TYPE.CAPICOM_CERTIFICATE_FIND_SUBJECT_NAME, objCertForSearch, False)
+            objCertCol = objCertCol.Find(CAPICOM.CAPICOM_CERTIFICATE_FIND_TYPE.CAPICOM_CERTIFICATE_FIND_SUBJECT_NAME, NameForSearch, False)
         End If
 
         If objCertCol.Count = 0 Then
@@ -122,7 +122,7 @@ Err_Process:
                 objStore.Open(CAPICOM.CAPICOM_STORE_LOCATION.CAPICOM_CURRENT_USER_STORE, StoreName, CAPICOM.CAPICOM_STORE_OPEN_MODE.CAPICOM_STORE_OPEN_READ_ONLY)
                 objCertCol = objStore.Certificates
                 If CertSubject <> "" Then
-                    objCertCol = objCertCol.Find(CAPICOM.CAPICOM_CERTIFICATE_FIND_TYPE.CAPICOM_CERTIFICATE_FIND_SUBJECT_NAME, objCertForSearch, False)
+                    objCertCol = objCertCol.Find(CAPICOM.CAPICOM_CERTIFICATE_FIND_TYPE.CAPICOM_CERTIFICATE_FIND_SUBJECT_NAME, NameForSearch, False)
                 End If
                 For i = 1 To objCertCol.Count
                     objCertTmp = objCertCol.Item(i)
@@ -136,7 +136,7 @@ Err_Process:
 
             objCertTmp.IsValid.CheckFlag = CAPICOM.CAPICOM_CHECK_FLAG.CAPICOM_CHECK_TRUSTED_ROOT Or CAPICOM.CAPICOM_CHECK_FLAG.CAPICOM_CHECK_COMPLETE_CHAIN Or CAPICOM.CAPICOM_CHECK_FLAG.CAPICOM_CHECK_SIGNATURE_VALIDITY Or CAPICOM.CAPICOM_CHECK_FLAG.CAPICOM_CHECK_TIME_VALIDITY
             If objCertTmp.IsValid.Result And objCertTmp.KeyUsage.IsDigitalSignatureEnabled And objCertTmp.HasPrivateKey Then
-                If InStr(LCase(objCertTmp.SubjectName), LCase(CertSubject1)) > 0 Then
+                If InStr(LCase(objCertTmp.SubjectName), LCase(CertUnit)) > 0 Then
                     objCert = objCertTmp
                 Else
                     objCert = Nothing
