@@ -193,7 +193,7 @@ Err_Hand:
         If dbObjects.Count > 1 Then
             Return dbObjects
         ElseIf dbObjects.Count = 1 Then
-            If dbObjects.Item(0).GetRXClass.Name.ToString = "AcDbBlockReference" Then
+            If dbObjects.Item(0).GetRXClass.Name = "AcDbBlockReference" Then
                 Return GetDBObjects(dbObjects.Item(0))
             Else
                 Return Nothing
@@ -245,7 +245,7 @@ Err_Hand:
         Dim acBlkTblRec As BlockTableRecord = tr.GetObject(acBlkTbl(BlockTableRecord.ModelSpace), OpenMode.ForRead)
         For Each entId As ObjectId In acBlkTblRec
             Dim ent As Entity = tr.GetObject(entId, OpenMode.ForRead)
-            If ent.GetRXClass.Name.ToString = "AcDbBlockReference" Then
+            If ent.GetRXClass.Name = "AcDbBlockReference" Then
                 Dim blkRef As BlockReference = ent
                 Dim BlockName As String = LCase(blkRef.Name)
                 Dim TFCode As String = ""
@@ -319,7 +319,7 @@ Err_Hand:
             Exit For
         Next
 
-        Dim KWCData As ResultBuffer = CType(lay, DBObject).GetXDataForApplication(AppName)
+        Dim KWCData As ResultBuffer = lay.GetXDataForApplication(AppName)
         If KWCData IsNot Nothing Then
             Dim tv As TypedValue
             Dim i As Integer
@@ -471,7 +471,6 @@ Err_Hand:
     Private Function GetSignData(ByVal imgName As String, ParamArray itemIndex() As Integer) As String()
         '按座序获取数值
         On Error GoTo Err_Process
-        Dim SignData() As String = Nothing
         Dim ItemString() As String
         If itemIndex.Length = 0 Then
             ReDim ItemString(XDATA_INF_RECORD - 1)
@@ -503,8 +502,7 @@ Err_Hand:
                 End If
             End If
         End If
-        SignData = ItemString
-        GetSignData = SignData
+        GetSignData = ItemString
         If tr IsNot Nothing Then tr.Dispose()
         Exit Function
 Err_Process:
@@ -935,19 +933,18 @@ Err_Process:
         Dim imgid As ObjectId
         Dim tr As Transaction = Nothing
         tr = db.TransactionManager.StartTransaction()
-        Dim imgDefName As String = imgName
         imgid = RasterImageDef.GetImageDictionary(db)
         If imgid.IsNull Then imgid = RasterImageDef.CreateImageDictionary(db)
         Dim imgDefDict As DBDictionary = tr.GetObject(imgid, OpenMode.ForRead)
 
-        If imgDefDict.Contains(imgDefName) Then '添加了相同名称的图像
-            imgid = imgDefDict.GetAt(imgDefName)
+        If imgDefDict.Contains(imgName) Then '添加了相同名称的图像
+            imgid = imgDefDict.GetAt(imgName)
         Else '添加一个新名称图像
             imgDef = New RasterImageDef
             imgDef.SourceFileName = imgFile
             imgDef.Load()
             imgDefDict.UpgradeOpen()
-            imgid = imgDefDict.SetAt(imgDefName, imgDef)
+            imgid = imgDefDict.SetAt(imgName, imgDef)
             tr.AddNewlyCreatedDBObject(imgDef, True)
             imgDef.Dispose()
         End If
@@ -1171,11 +1168,10 @@ Err_Hand:
         Dim tst As TextStyleTable = tr.GetObject(db.TextStyleTableId, OpenMode.ForRead, False)
         If tst IsNot Nothing Then
             For Each tstid As ObjectId In tst
-                Dim obj As DBObject = tr.GetObject(tstid, OpenMode.ForRead)
                 tstr = tr.GetObject(tstid, OpenMode.ForRead)
                 If tstr IsNot Nothing Then
-                    If LCase(DirectCast(tstr, SymbolTableRecord).Name) = LCase(StyleName) Then
-                        GetOrAddHZStyle = DirectCast(tstr, DBObject).ObjectId
+                    If LCase(tstr.Name) = LCase(StyleName) Then
+                        GetOrAddHZStyle = tstr.ObjectId
                         GoTo Err_Hand
                     End If
                 End If
@@ -1183,7 +1179,7 @@ Err_Hand:
         End If
         tst.UpgradeOpen()
         tstr = New TextStyleTableRecord
-        DirectCast(tstr, SymbolTableRecord).Name = StyleName
+        tstr.Name = StyleName
         tst.Add(tstr)
         tstr.FileName = "romans.shx"
         tstr.BigFontFileName = "hztxta.shx"
@@ -1194,7 +1190,7 @@ Err_Hand:
         tstr.IsShapeFile = False
         tr.AddNewlyCreatedDBObject(tstr, True)
         tr.Commit()
-        GetOrAddHZStyle = DirectCast(tstr, DBObject).ObjectId
+        GetOrAddHZStyle = tstr.ObjectId
         GoTo Err_Hand
 Err_Process:
         GetOrAddHZStyle = Nothing
@@ -1567,7 +1563,7 @@ Err_Hand:
             Exit For
         Next
 
-        Dim KWCData As ResultBuffer = CType(lay, DBObject).GetXDataForApplication(AppName)
+        Dim KWCData As ResultBuffer = lay.GetXDataForApplication(AppName)
 
         If KWCData Is Nothing Then
             Dim rat As RegAppTable = tr.GetObject(db.RegAppTableId, OpenMode.ForWrite)
@@ -1583,7 +1579,7 @@ Err_Hand:
             KWCData.Add(New TypedValue(CInt(DxfCode.ExtendedDataRegAppName), AppName))
         End If
         KWCData.Add(New TypedValue(CInt(DxfCode.ExtendedDataAsciiString), Value))
-        CType(lay, DBObject).XData = KWCData
+        lay.XData = KWCData
         KWCData.Dispose()
         tr.Commit()
 Err_Process:
@@ -1609,7 +1605,7 @@ Err_Hand:
                 ImgXdata.Add(New TypedValue(CInt(DxfCode.ExtendedDataAsciiString), HandleList(i)))
             Next
         End If
-        CType(lay, DBObject).XData = ImgXdata
+        lay.XData = ImgXdata
         ImgXdata.Dispose()
         tr.Commit()
         GoTo Err_Hand
@@ -1688,13 +1684,12 @@ Err_Hand:
         acBlkTblRec = tr.GetObject(msId, OpenMode.ForRead)
         For Each entId In acBlkTblRec
             Dim ent As Entity = tr.GetObject(entId, OpenMode.ForRead)
-            If ent IsNot Nothing AndAlso ent.GetRXClass.Name.ToString = "AcDbBlockReference" Then
+            If ent IsNot Nothing AndAlso ent.GetRXClass.Name = "AcDbBlockReference" Then
                 blkRef = ent
                 If blkRef IsNot Nothing AndAlso BlockNameIsRight(blkRef.Name) Then
                     For Each attId As ObjectId In blkRef.AttributeCollection
-                        Dim obj As DBObject = tr.GetObject(attId, OpenMode.ForRead)
-                        Dim attRef As AttributeReference = obj
-                        If attRef IsNot Nothing AndAlso UCase(attRef.Tag.ToString) = "REVISION" Then
+                        Dim attRef As AttributeReference = tr.GetObject(attId, OpenMode.ForRead)
+                        If attRef IsNot Nothing AndAlso UCase(attRef.Tag) = "REVISION" Then
                             If Len(Trim(UCase(attRef.TextString))) > 0 Then
                                 Revision = TransVer(Trim(UCase(attRef.TextString)))
                             Else
@@ -1894,15 +1889,13 @@ Err_Process:
 
         Public Overrides ReadOnly Property AlternateFontName() As String
             Get
-                Dim str As String = "txt"
-                Return str
+                Return "txt"
             End Get
         End Property
 
         Public Overrides ReadOnly Property RegistryProductRootKey() As String
             Get
-                Dim str As String = "Software\RealDWG_BRAVETIX\V1.0"
-                Return str
+                Return "Software\RealDWG_BRAVETIX\V1.0"
             End Get
         End Property
     End Class

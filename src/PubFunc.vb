@@ -28,7 +28,7 @@ Err_Process:
         If FromUserStore = True Then
             objCert = GetCertInfo(CAPICOM.CAPICOM_STORE_LOCATION.CAPICOM_CURRENT_USER_STORE, CertTo, "", ReadFromRegGroup)
         Else
-            SmartCardType = READ_REG(My.Computer.Registry.CurrentUser, "Software\电子签名", "智能卡类型").ToString
+            SmartCardType = READ_REG(My.Computer.Registry.CurrentUser, "Software\电子签名", "智能卡类型")
             If Trim(SmartCardType) = "飞天智能卡" Then
                 SmartCardType = "FTSAFE"
             ElseIf Trim(SmartCardType) = "捷德智能卡" Then
@@ -71,7 +71,7 @@ Err_Process:
         On Error GoTo Err_Process
 
         If ReadFromRegGroup = True Then
-            RegGroup = READ_REG(My.Computer.Registry.CurrentUser, "Software\电子签名", "组织单位").ToString
+            RegGroup = READ_REG(My.Computer.Registry.CurrentUser, "Software\电子签名", "组织单位")
         Else
             RegGroup = ""
         End If
@@ -272,7 +272,6 @@ Err_READ_REG:
         On Error GoTo Exit_Process
 
         Dim theHashedData As CAPICOM.HashedData
-        Dim szPlainText As String
 
         If str = "" Then
             MD5Str = ""
@@ -284,10 +283,8 @@ Err_READ_REG:
 
         theHashedData.Hash(str)
 
-        szPlainText = theHashedData.Value
+        MD5Str = theHashedData.Value
         theHashedData = Nothing
-
-        MD5Str = szPlainText
 
 Exit_Process:
         Exit Function

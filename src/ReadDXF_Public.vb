@@ -60,7 +60,7 @@ Module ReadDXF_Public
     ''' </summary>
     Private Function isInt(ByVal str As String) As Boolean
         If Not IsNumeric(str) Then
-            Return 0
+            Return False
         End If
         If CStr(Fix(str)) = str Then
             Return True
@@ -219,8 +219,7 @@ Err:
     Public Function ConvertString(pString As String) As String
         '正则表达式     \U+6587\U+5B57
         Dim reg As New Regex("(\\U\+(?<CODE>[0-9a-fA-F]{4}))", RegexOptions.IgnoreCase)
-        Dim str As String = reg.Replace(pString, AddressOf ReplaceUxxxx)
-        Return str
+        Return reg.Replace(pString, AddressOf ReplaceUxxxx)
     End Function
 
 
