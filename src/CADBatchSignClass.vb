@@ -1468,24 +1468,24 @@ Err_Process:
 
         XdataLines = New Xrecord()
         ss = New ResultBuffer
-        ss.Add(New TypedValue(1000, SignUser))
-        ss.Add(New TypedValue(1000, SignPassword))     '签名密码
-        ss.Add(New TypedValue(1000, "1"))
-        ss.Add(New TypedValue(1000, "1"))         '记录签名时间，并验证密码
-        ss.Add(New TypedValue(1000, BRAVETIXSignatureStr & "1"))
-        ss.Add(New TypedValue(1000, BRAVETIXSignatureStr & PreMD5Value))
-        ss.Add(New TypedValue(1000, FileLen(imgFilename).ToString))    '第十一行，存放文件长度
-        ss.Add(New TypedValue(1000, k.ToString))              '第十二行，以行计数总行数                
-        ss.Add(New TypedValue(1000, AuthServerTime))          '第十三行 添加一个日期
-        ss.Add(New TypedValue(1000, SignCert))                '第十四行，证书序列号
-        ss.Add(New TypedValue(1000, BRAVETIXSignatureStr))         '第十五行，开始读取的双字图片头的KWC文字
-        ss.Add(New TypedValue(1000, BRAVETIXSignatureStr & PubFunc.UserCode(CheckType.ToString)))  '第十六行签名应用系统标识
-        ss.Add(New TypedValue(1000, "Sigpyccad231"))  '第十七行签名应用版本标识
-        ss.Add(New TypedValue(1000, BRAVETIXSignatureStr & SignFlag))               '第十八行数据签名标志
-        ss.Add(New TypedValue(1000, "1"))                 '第十九行 存储数据的版本计数值1
-        ss.Add(New TypedValue(1000, SignBlockName & ";" & "1" & ";" & SignPosition))  '第二二行存储图名称、数据同步方式（类型）、临合方式（整体或标本兼）、位置(可能包含有分隔符如“分隔符”)
-        ss.Add(New TypedValue(1000, ""))                   '第二十行是否存在临合标志，“1”传送临合方式
-        ss.Add(New TypedValue(1000, ""))                   '第二十一行,存放临合后的位置，如果无临合则为空
+        ss.Add(New TypedValue(CInt(DxfCode.ExtendedDataAsciiString), SignUser))
+        ss.Add(New TypedValue(CInt(DxfCode.ExtendedDataAsciiString), SignPassword))     '签名密码
+        ss.Add(New TypedValue(CInt(DxfCode.ExtendedDataAsciiString), "1"))
+        ss.Add(New TypedValue(CInt(DxfCode.ExtendedDataAsciiString), "1"))         '记录签名时间，并验证密码
+        ss.Add(New TypedValue(CInt(DxfCode.ExtendedDataAsciiString), BRAVETIXSignatureStr & "1"))
+        ss.Add(New TypedValue(CInt(DxfCode.ExtendedDataAsciiString), BRAVETIXSignatureStr & PreMD5Value))
+        ss.Add(New TypedValue(CInt(DxfCode.ExtendedDataAsciiString), FileLen(imgFilename).ToString))    '第十一行，存放文件长度
+        ss.Add(New TypedValue(CInt(DxfCode.ExtendedDataAsciiString), k.ToString))              '第十二行，以行计数总行数                
+        ss.Add(New TypedValue(CInt(DxfCode.ExtendedDataAsciiString), AuthServerTime))          '第十三行 添加一个日期
+        ss.Add(New TypedValue(CInt(DxfCode.ExtendedDataAsciiString), SignCert))                '第十四行，证书序列号
+        ss.Add(New TypedValue(CInt(DxfCode.ExtendedDataAsciiString), BRAVETIXSignatureStr))         '第十五行，开始读取的双字图片头的KWC文字
+        ss.Add(New TypedValue(CInt(DxfCode.ExtendedDataAsciiString), BRAVETIXSignatureStr & PubFunc.UserCode(CheckType.ToString)))  '第十六行签名应用系统标识
+        ss.Add(New TypedValue(CInt(DxfCode.ExtendedDataAsciiString), BRAVETIXSignatureStr & BRAVETIXSignatureVer))  '第十七行签名应用版本标识
+        ss.Add(New TypedValue(CInt(DxfCode.ExtendedDataAsciiString), BRAVETIXSignatureStr & SignFlag))               '第十八行数据签名标志
+        ss.Add(New TypedValue(CInt(DxfCode.ExtendedDataAsciiString), "1"))                 '第十九行 存储数据的版本计数值1
+        ss.Add(New TypedValue(CInt(DxfCode.ExtendedDataAsciiString), SignBlockName & ";" & "1" & ";" & SignPosition))  '第二二行存储图名称、数据同步方式（类型）、临合方式（整体或标本兼）、位置(可能包含有分隔符如“分隔符”)
+        ss.Add(New TypedValue(CInt(DxfCode.ExtendedDataAsciiString), ""))                   '第二十行是否存在临合标志，“1”传送临合方式
+        ss.Add(New TypedValue(CInt(DxfCode.ExtendedDataAsciiString), ""))                   '第二十一行,存放临合后的位置，如果无临合则为空
         XdataLines.Data = ss
         ss.Dispose()
         Dim tr As Transaction = db.TransactionManager.StartTransaction()
